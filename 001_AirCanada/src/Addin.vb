@@ -55,8 +55,8 @@ Partial Friend Class Addin
 
 #Region "Events"
     Public Event ProfileRequest(ByRef Profile As Travcom.Common.Profile, ByVal e As System.EventArgs) Implements IAddin.ProfileRequest
-    Public Event LoginRequest(ByRef Login As Travcom.Common.LoginInfo) Implements IAddin.LoginRequest
-    Public Event ImportComplete(ByVal Percentage As Integer, ByVal StatusMessage As String) Implements IAddin.ImportComplete
+    Public Event LoginRequest(ByVal ctrl As System.Windows.Forms.Control) Implements IAddin.LoginRequest
+    Public Event ImportComplete(ByVal e As System.EventArgs) Implements IAddin.ImportComplete
     Public Event ImportCancelled() Implements IAddin.ImportCancelled
     Public Event ImportError(ByVal e As Travcom.ErrorEventArgs) Implements IAddin.ImportError
 
@@ -184,7 +184,7 @@ Partial Friend Class Addin
 #End Region
 
 #Region "Supplier Management"
-    Public Sub AddSupplier(ByVal URL As String)
+    Public Sub AddSupplier(ByVal URL As String) Implements IAddin.AddSupplier
     End Sub
 
     Public Function CreateLogin(ByVal ctrl As System.Windows.Forms.Control) As Boolean Implements IAddin.CreateLogin
@@ -540,7 +540,7 @@ Partial Friend Class Addin
 
             strSQL = "SELECT p.ProfileNumber, v.ProductCode, v.CommissionPct  FROM Profiles p " +
                      "JOIN VendorDetails v ON v.ProfileNumber=p.ProfileNumber WHERE p.FirstName LIKE '%Air Canada Web%' AND p.ProfileType = 2"
-            Dim cr As SqlClient.SqlDataReader
+            Dim cr As IDataReader
             cr = objData.CreateDataReader(strSQL, CommandType.Text, Nothing)
 
             'Loop through data and load client

@@ -281,7 +281,7 @@ Public Class Addin
                         "WHERE p.ProfileType = 2  " & _
                         " AND p.InterfaceCode LIKE '" & ExtFunctions.Mid(dic("VENDORCODE").ToString, 1, 4) & "%'"
 
-                        Dim rsDestination As SqlClient.SqlDataReader = dbinvoice.CreateDataReader(sSQL, CommandType.Text, Nothing)
+                        Dim rsDestination As IDataReader = dbinvoice.CreateDataReader(sSQL, CommandType.Text, Nothing)
                         If rsDestination.Read Then
                             VendorNumber = rsDestination("ProfileNumber").ToString
                             VendorAddress = rsDestination("Address").ToString.Replace("'", "`")
@@ -352,7 +352,7 @@ Public Class Addin
                             sSQL = "SELECT eTripPassengerID FROM eTripPassengers " & _
                                     "WHERE PassengerName LIKE '" & dic("FIRSTNAME").ToString & " " & dic("LASTNAME").ToString & "'" & _
                                     "   AND eTripID IN (" & CType(eTripID, String) & ")"
-                            Dim rsPax As SqlClient.SqlDataReader = dbinvoice.CreateDataReader(sSQL, CommandType.Text, Nothing)
+                            Dim rsPax As IDataReader = dbinvoice.CreateDataReader(sSQL, CommandType.Text, Nothing)
 
                             If rsPax.Read Then
                                 eTripPassengerID = rsPax("eTripPassengerID").ToString

@@ -17,7 +17,7 @@ Public Class Addin
     Public Event ImportComplete As IAddin.ImportCompleteEventHandler Implements IAddin.ImportComplete
     Public Event ImportCancelled() Implements IAddin.ImportCancelled
     Public Event ImportError(ByVal e As Travcom.ErrorEventArgs) Implements IAddin.ImportError
-    Public Event ProfileRequest(ByVal eTrip As Integer) Implements IAddin.ProfileRequest
+    Public Event ProfileRequest(ByRef Profile As Travcom.Common.Profile, ByVal e As System.EventArgs) Implements IAddin.ProfileRequest
     Public Event LoginRequest(ByVal c As Control) Implements IAddin.LoginRequest
 
     Private disposedValue As Boolean = False        ' To detect redundant calls
@@ -35,7 +35,7 @@ Public Class Addin
     End Sub
 
     ' This code added by Visual Basic to correctly implement the disposable pattern.
-    Public Sub Dispose() Implements IAddin.Dispose, IDisposable.Dispose
+    Public Overloads Sub Dispose() Implements IAddin.Dispose, IDisposable.Dispose
         ' Do not change this code.
         Dispose(True)
         GC.SuppressFinalize(Me)
@@ -119,7 +119,7 @@ Public Class Addin
         End Get
     End Property
 
-    Public Sub Browser_BeforeNavigate(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserNavigatingEventArgs)
+    Public Sub Browser_BeforeNavigate(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserNavigatingEventArgs) Implements IAddin.Browser_BeforeNavigate
         If DirectCast(sender, Windows.Forms.WebBrowser).Url.AbsolutePath = "/Trams" And m_Imported = False Then
             'Next page
             m_Imported = True
@@ -129,15 +129,15 @@ Public Class Addin
         End If
     End Sub
 
-    Public Sub BrowserDocument_Completed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs)
+    Public Sub BrowserDocument_Completed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Implements IAddin.BrowserDocument_Completed
 
     End Sub
 
-    Public Sub AddSupplier(ByVal URL As String)
+    Public Sub AddSupplier(ByVal URL As String) Implements IAddin.AddSupplier
 
     End Sub
 
-    Public Function CreateLogin(ByVal ctrl As System.Windows.Forms.Control) As Boolean
+    Public Function CreateLogin(ByVal ctrl As System.Windows.Forms.Control) As Boolean Implements IAddin.CreateLogin
         ExtFunctions.DBLoad(My.Settings, m_Connection, UserID)
         ctrl.Controls("LoginLabel1").Text = "Username"
         ctrl.Controls("LoginLabel2").Text = "Password"
@@ -239,7 +239,7 @@ Public Class Addin
             Dim nodeName As String
             Dim reservationType As String
             Dim readValue As String
-            Dim recData As SqlClient.SqlDataReader
+            Dim recData As IDataReader
             Dim resCounter As Integer = 0
             Dim pasCounter As Integer = 0
             Dim spCounter As Integer = 0

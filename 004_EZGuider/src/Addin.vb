@@ -64,7 +64,7 @@ Public Class Addin
                         End With
                     End While
                 End If
-                If IsNothing(m_Suppliers) Then m_Suppliers.Add("EZGuider", "")
+                If m_Suppliers.Count = 0 Then m_Suppliers.Add("EZGuider", "")
             End If
 
             Return m_Suppliers
@@ -135,7 +135,7 @@ Public Class Addin
         If blnNeedsLogin Then e.Cancel = True
     End Sub
 
-    Public Sub BrowserDocument_Completed(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Implements Travcom.Interface.IAddin.Browser_DocumentCompleted
+    Public Sub BrowserDocument_Completed(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Implements Travcom.Interface.IAddin.BrowserDocument_Completed
 
     End Sub
 
@@ -321,7 +321,7 @@ Public Class Addin
             ' Each passenger gets its own reader. Only the first row is read, and the reader
             ' is closed before the next passenger starts. Without a row, every field taken
             ' from the database is left empty, but its separator is kept.
-            Dim dr As SqlClient.SqlDataReader = oData.CreateDataReader(sql, CommandType.Text, Nothing)
+            Dim dr As IDataReader = oData.CreateDataReader(sql, CommandType.Text, Nothing)
             Dim hasRows As Boolean = dr.Read()
 
             ' The passenger value is positional and pipe-delimited. Every field ends with "|"

@@ -47,8 +47,8 @@ Partial Public Class Addin
 #Region "Event Declarations"
 
     Public Event ImportCancelled() Implements Travcom.Interface.IAddin.ImportCancelled
-    Public Event ImportComplete() Implements Travcom.Interface.IAddin.ImportComplete
-    Public Event ImportError(ByVal ErrorMsg As String) Implements Travcom.Interface.IAddin.ImportError
+    Public Event ImportComplete(ByVal e As System.EventArgs) Implements Travcom.Interface.IAddin.ImportComplete
+    Public Event ImportError(ByVal e As Travcom.ErrorEventArgs) Implements Travcom.Interface.IAddin.ImportError
     Public Event LoginRequest(ByVal ctrl As System.Windows.Forms.Control) Implements Travcom.Interface.IAddin.LoginRequest
     Public Event ProfileRequest(ByRef Profile As Travcom.Common.Profile, ByVal e As EventArgs) Implements Travcom.Interface.IAddin.ProfileRequest
 
@@ -209,7 +209,7 @@ Partial Public Class Addin
     ''' is destroyed. Any events that need to be destroyed should be performed here.
     ''' </remarks>
     ''-----------------------------------------------------------------------------------------------------------------
-    Public Sub Browser_BeforeNavigate(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserNavigatingEventArgs)
+    Public Sub Browser_BeforeNavigate(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserNavigatingEventArgs) Implements Travcom.Interface.IAddin.Browser_BeforeNavigate
 
         Try
             With CType(sender, System.Windows.Forms.WebBrowser)
@@ -240,7 +240,7 @@ Partial Public Class Addin
         End If
     End Sub
 
-    Public Sub BrowserDocument_Completed(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs)
+    Public Sub BrowserDocument_Completed(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Implements Travcom.Interface.IAddin.BrowserDocument_Completed
         Try
             With CType(sender, System.Windows.Forms.WebBrowser)
                 AddHandler CType(sender, System.Windows.Forms.WebBrowser).Document.Click, AddressOf Document_DebugClick

@@ -1,0 +1,104 @@
+// Stand-in browser engine for Mono's WinForms WebBrowser (MONO_BROWSER_ENGINE=webkit loads the
+// assembly mono-webkit and creates Mono.WebKit.WebBrowser). It parses pages with HtmlAgilityPack,
+// serves http(s) from the folder MONO_WEBKIT_SITES names (FOLDER/HOST/PATH), and knows plain form
+// semantics and submission. No JavaScript, no drawing. Members that no WinForms path used by the
+// add-ins reaches throw NotSupportedException.
+using System;
+using System.IO;
+using System.Net;
+using System.Threading;
+using System.Windows.Forms;
+using Mono.WebBrowser;
+using Mono.WebBrowser.DOM;
+
+namespace Mono.WebKit
+{
+    public class WebBrowser : IWebBrowser
+    {
+        IntPtr handle;
+        Document document;
+        readonly Navigation navigation;
+
+        public WebBrowser() { navigation = new Navigation(this); }
+
+        public bool Load(IntPtr handle, int width, int height) { this.handle = handle; return true; }
+        public void Shutdown() { }
+        public void Resize(int width, int height) { }
+        public void FocusIn(FocusOption focus) { }
+        public void FocusOut() { }
+        public void Activate() { }
+        public void Deactivate() { }
+
+        public bool Initialized => true;
+        public IDocument Document => document;
+        public INavigation Navigation => navigation;
+        public IWindow Window => throw new NotSupportedException();
+        public bool Offline { get => false; set => throw new NotSupportedException(); }
+        public void ExecuteScript(string script) => throw new NotSupportedException();
+        public void Render(byte[] data) => throw new NotSupportedException();
+        public void Render(string html) => throw new NotSupportedException();
+        public void Render(string html, string uri, string contentType) => throw new NotSupportedException();
+
+        // Fetches off the UI thread, then swaps the document in and raises the load events on it,
+        // so Navigate returns first.
+        internal void Go(string url)
+        {
+            ThreadPool.QueueUserWorkItem(_ => {
+                string html;
+                try { html = Fetch(url); }
+                catch (System.Exception ex) { html = "<html><head><title>Error</title></head><body>error: " + WebUtility.HtmlEncode(ex.Message) + "</body></html>"; }
+                Control.FromHandle(handle).BeginInvoke((MethodInvoker)delegate {
+                    document = new Document(this, url, html);
+                    LoadStarted?.Invoke(this, new LoadStartedEventArgs(url, ""));
+                    LoadCommited?.Invoke(this, new LoadCommitedEventArgs(url));
+                    LoadFinished?.Invoke(this, new LoadFinishedEventArgs(url));
+                });
+            });
+        }
+
+        static string Fetch(string url)
+        {
+            var uri = new Uri(url);
+            if (uri.IsFile) return File.ReadAllText(uri.LocalPath);
+            string sites = Environment.GetEnvironmentVariable("MONO_WEBKIT_SITES");
+            if (string.IsNullOrEmpty(sites)) using (var client = new WebClient()) return client.DownloadString(uri);
+            string path = Path.Combine(sites, uri.Host) + Uri.UnescapeDataString(uri.AbsolutePath);
+            if (Directory.Exists(path)) path = Path.Combine(path, "index.html");
+            return File.ReadAllText(path);
+        }
+
+        public event AlertEventHandler Alert;
+        public event ContextMenuEventHandler ContextMenuShown;
+        public event CreateNewWindowEventHandler CreateNewWindow;
+        public event EventHandler Focus;
+        public event NodeEventHandler KeyDown, KeyPress, KeyUp;
+        public event LoadCommitedEventHandler LoadCommited;
+        public event LoadFinishedEventHandler LoadFinished;
+        public event LoadStartedEventHandler LoadStarted;
+        public event NodeEventHandler MouseClick, MouseDoubleClick, MouseDown, MouseEnter, MouseLeave, MouseMove, MouseUp;
+        public event NavigationRequestedEventHandler NavigationRequested;
+        public event ProgressChangedEventHandler ProgressChanged;
+        public event SecurityChangedEventHandler SecurityChanged;
+        public event StatusChangedEventHandler StatusChanged;
+    }
+
+    class Navigation : INavigation
+    {
+        readonly WebBrowser browser;
+        public Navigation(WebBrowser browser) { this.browser = browser; }
+
+        public void Go(string url) => browser.Go(url);
+        public void Go(string url, LoadFlags flags) => browser.Go(url);
+        public void Go(int index) => throw new NotSupportedException();
+        public void Go(int index, bool relative) => throw new NotSupportedException();
+        public bool Back() => throw new NotSupportedException();
+        public bool Forward() => throw new NotSupportedException();
+        public void Home() => throw new NotSupportedException();
+        public void Reload() => throw new NotSupportedException();
+        public void Reload(ReloadOption option) => throw new NotSupportedException();
+        public void Stop() { }
+        public bool CanGoBack => false;
+        public bool CanGoForward => false;
+        public int HistoryCount => throw new NotSupportedException();
+    }
+}
