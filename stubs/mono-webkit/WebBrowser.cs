@@ -47,12 +47,14 @@ namespace Mono.WebKit
                 string html;
                 try { html = Fetch(url); }
                 catch (System.Exception ex) { html = "<html><head><title>Error</title></head><body>error: " + WebUtility.HtmlEncode(ex.Message) + "</body></html>"; }
-                Control.FromHandle(handle).BeginInvoke((MethodInvoker)delegate {
+                var control = Control.FromHandle(handle);
+                if (control == null || control.IsDisposed) return;  // the browser was closed meanwhile
+                try { control.BeginInvoke((MethodInvoker)delegate {
                     document = new Document(this, url, html);
                     LoadStarted?.Invoke(this, new LoadStartedEventArgs(url, ""));
                     LoadCommited?.Invoke(this, new LoadCommitedEventArgs(url));
                     LoadFinished?.Invoke(this, new LoadFinishedEventArgs(url));
-                });
+                }); } catch (InvalidOperationException) { }
             });
         }
 
