@@ -23,6 +23,8 @@ Public Module HostRun
         Environment.SetEnvironmentVariable("MONO_WEBKIT_SITES", IO.Path.Combine(Root, "stubs", "sites"))
         Environment.SetEnvironmentVariable("HOST_CONNECTION", Connection.ConnectionString)
         Environment.SetEnvironmentVariable("HOST_USERID", userID.ToString)
+        Environment.SetEnvironmentVariable("HOST_INVOICEID", "1")
+        Environment.SetEnvironmentVariable("HOST_ETRIPID", "1")
         Dim host As New HostForm(IO.Path.Combine(Root, project, "bin", "Debug", "net48", name & ".dll"), IO.Path.Combine(Root, "stubs", "Host", "profile.xml"))
         host.Show()
         Pump()
@@ -52,6 +54,36 @@ Public Module HostRun
         End While
     End Sub
 
+    ''' <summary>The import events the add-in raises from now on.</summary>
+    Public Function Recorded(ByVal host As HostForm) As List(Of String)
+        Dim events As New List(Of String)
+        AddHandler host.Addin.ImportComplete, Sub(e) events.Add("ImportComplete")
+        AddHandler host.Addin.ImportCancelled, Sub() events.Add("ImportCancelled")
+        AddHandler host.Addin.ImportError, Sub(e) events.Add("ImportError: " & e.Message & ": " & e.Exception.Message)
+        Return events
+    End Function
+
+    Public Sub TypeIn(ByVal host As HostForm, ByVal ParamArray values As String())
+        For i As Integer = 0 To values.Length - 1
+            Panel(host, "LoginTextbox" & (i + 1)).Text = values(i)
+        Next
+    End Sub
+
+    Public Sub Click(ByVal host As HostForm, ByVal button As String)
+        CType(Panel(host, button), Button).PerformClick()
+    End Sub
+
+    ''' <summary>Each row of the query as its columns joined by "|".</summary>
+    Public Function Rows(ByVal sql As String) As String()
+        Dim result As New List(Of String)
+        Using reader As IDataReader = New Data(Connection).CreateDataReader(sql, CommandType.Text, Nothing)
+            While reader.Read()
+                result.Add(String.Join("|", Enumerable.Range(0, reader.FieldCount).Select(Function(i) reader(i).ToString)))
+            End While
+        End Using
+        Return result.ToArray()
+    End Function
+
     ''' <summary>Drops and reloads the schema and the seed.</summary>
     Public Sub ResetDatabase()
         Dim db As New Data(Connection)
@@ -60,3 +92,49 @@ Public Module HostRun
         Next
     End Sub
 End Module
+
+''' <summary>Answers the dialogs the add-in opens, in order: a button's text ("Yes", "No", "OK"), or
+''' "text>OK" to type the text first. Messages keeps each message box's text.</summary>
+Public Class Dialogs
+    Implements IDisposable
+
+    Private ReadOnly m_Answers As Queue(Of String)
+    Private ReadOnly m_Timer As New Timer With {.Interval = 100}
+    Public ReadOnly Messages As New List(Of String)
+
+    Public Sub New(ByVal ParamArray answers As String())
+        m_Answers = New Queue(Of String)(answers)
+        AddHandler m_Timer.Tick, AddressOf Answer
+        m_Timer.Start()
+    End Sub
+
+    Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
+        Dim dialog As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Modal)
+        If dialog Is Nothing OrElse m_Answers.Count = 0 Then Return
+        Dim field = dialog.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        If field IsNot Nothing Then Messages.Add(CStr(field.GetValue(dialog)))
+        Dim parts As String() = m_Answers.Dequeue().Split(">"c)
+        Dim controls As List(Of Control) = Descendants(dialog)
+        If parts.Length > 1 Then controls.OfType(Of TextBox).First().Text = parts(0)
+        controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = parts.Last()).PerformClick()
+    End Sub
+
+    Private Shared Function Descendants(ByVal parent As Control) As List(Of Control)
+        Dim result As New List(Of Control)
+        For Each child As Control In parent.Controls
+            result.Add(child)
+            result.AddRange(Descendants(child))
+        Next
+        Return result
+    End Function
+
+    Public ReadOnly Property Answered As Boolean
+        Get
+            Return m_Answers.Count = 0
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Timer.Dispose()
+    End Sub
+End Class

@@ -130,6 +130,8 @@ Public Class Addin
     End Sub
 
     Public Sub BrowserDocument_Completed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Implements IAddin.BrowserDocument_Completed
+        ' Mono's WebBrowser has no Document while Navigating: the /Trams page is imported once it is complete.
+        Browser_BeforeNavigate(sender, Nothing)
 
     End Sub
 

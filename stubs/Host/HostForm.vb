@@ -32,7 +32,12 @@ Public Class HostForm
         Dim fill As New Button With {.Text = "Fill Form"}
         Dim import As New Button With {.Text = "Import"}
         bar.Controls.AddRange(New Control() {SupplierList, Address, go, fill, import})
-        Controls.Add(Browser)
+        ' Mono's WebBrowser reloads its page whenever its enabled state follows its form's (every modal
+        ' dialog disables the form), which drops the document an add-in is reading. The stand-in engine
+        ' takes no input, so the browser sits in a disabled panel and keeps its page.
+        Dim browserPanel As New Panel With {.Dock = DockStyle.Fill, .Enabled = False}
+        browserPanel.Controls.Add(Browser)
+        Controls.Add(browserPanel)
         Controls.Add(LoginPanel)
         Controls.Add(bar)
         AddHandler go.Click, Sub() Browser.Navigate(Address.Text)

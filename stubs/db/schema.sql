@@ -1,3 +1,4 @@
+SET client_min_messages = warning;
 -- Stand-in for the host's SQL Server database, on PostgreSQL: the tables and columns the
 -- add-ins' SQL names (IDs as serial, most other columns as text so the given literals fit),
 -- the Settings table, the per-user settings DBLoad/DBSave keep, and the two SQL Server

@@ -14,3 +14,13 @@ INSERT INTO PassengerDetails (ProfileID, BirthDate, RelationShip, FlightClass, F
     (102, '1972-06-20', 'Spouse', '3', '1', '10', '', '', '1');
 INSERT INTO MarketingCodes (CodeID, Category, Description) VALUES (1, 'gender', 'MALE'), (2, 'gender', 'FEMALE');
 INSERT INTO ClientCodes (ProfileID, CodeID) VALUES (101, 1);
+
+-- Vendor profiles the RESCARD imports find by the booking's VENDORCODE (TorsaLix, PriteVel, Pelririo).
+INSERT INTO Profiles (ProfileID, ProfileNumber, FirstName, ProfileType, InterfaceCode, PhoneNumber1) VALUES
+    (901, 'V901', 'TorsaLix Vacations', 2, 'TLXV', '800-555-0901'),
+    (902, 'V902', 'PriteVel Tours', 2, 'PRTV', '800-555-0902'),
+    (903, 'V903', 'Pelririo Vacations', 2, 'PELR', '800-555-0903');
+INSERT INTO Addresses (ProfileID, Address, City, State, PostalCode, Country) VALUES
+    (901, '10 Bay St', 'Toronto', 'ON', 'M5J 2R8', 'Canada'),
+    (902, '20 King St', 'Montreal', 'QC', 'H3B 1A1', 'Canada'),
+    (903, '30 Queen St', 'Ottawa', 'ON', 'K1P 5G3', 'Canada');

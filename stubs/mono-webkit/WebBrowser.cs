@@ -39,23 +39,29 @@ namespace Mono.WebKit
         public void Render(string html) => throw new NotSupportedException();
         public void Render(string html, string uri, string contentType) => throw new NotSupportedException();
 
-        // Fetches off the UI thread, then swaps the document in and raises the load events on it,
-        // so Navigate returns first.
+        // Starts the load (Navigating, with the old page still current), fetches off the UI thread, then
+        // swaps the document in and raises Navigated and DocumentCompleted; Navigate returns first.
         internal void Go(string url)
         {
+            Raise(() => LoadStarted?.Invoke(this, new LoadStartedEventArgs(url, "")));
             ThreadPool.QueueUserWorkItem(_ => {
                 string html;
                 try { html = Fetch(url); }
                 catch (System.Exception ex) { html = "<html><head><title>Error</title></head><body>error: " + WebUtility.HtmlEncode(ex.Message) + "</body></html>"; }
-                var control = Control.FromHandle(handle);
-                if (control == null || control.IsDisposed) return;  // the browser was closed meanwhile
-                try { control.BeginInvoke((MethodInvoker)delegate {
+                Raise(() => {
                     document = new Document(this, url, html);
-                    LoadStarted?.Invoke(this, new LoadStartedEventArgs(url, ""));
                     LoadCommited?.Invoke(this, new LoadCommitedEventArgs(url));
                     LoadFinished?.Invoke(this, new LoadFinishedEventArgs(url));
-                }); } catch (InvalidOperationException) { }
+                });
             });
+        }
+
+        // On the browser's own thread, after the caller has returned.
+        void Raise(Action action)
+        {
+            var control = Control.FromHandle(handle);
+            if (control == null || control.IsDisposed) return;  // the browser was closed meanwhile
+            try { control.BeginInvoke(action); } catch (InvalidOperationException) { }
         }
 
         static string Fetch(string url)
@@ -96,8 +102,9 @@ namespace Mono.WebKit
         public bool Back() => throw new NotSupportedException();
         public bool Forward() => throw new NotSupportedException();
         public void Home() => throw new NotSupportedException();
-        public void Reload() => throw new NotSupportedException();
-        public void Reload(ReloadOption option) => throw new NotSupportedException();
+        // WinForms calls this when the browser is enabled or disabled: the page stays.
+        public void Reload() { }
+        public void Reload(ReloadOption option) { }
         public void Stop() { }
         public bool CanGoBack => false;
         public bool CanGoForward => false;

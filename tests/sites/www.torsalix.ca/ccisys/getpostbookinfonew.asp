@@ -1,0 +1,1 @@
+<HTML><HEAD><TITLE>TorsaLix</TITLE></HEAD><BODY>An error occurred: invalid login.</BODY></HTML>
