@@ -18,14 +18,14 @@ Public Module HostRun
     End Function
 
     ''' <summary>The host example on an add-in (e.g. "001_AirCanada/src", "AirCanada"), as a user of that ID starts it.</summary>
-    Public Function StartHost(ByVal project As String, ByVal name As String, Optional ByVal userID As Integer = 1) As HostForm
+    Public Function StartHost(ByVal project As String, ByVal name As String, Optional ByVal userID As Integer = 1, Optional ByVal profile As String = "stubs/Host/profile.xml") As HostForm
         Environment.SetEnvironmentVariable("MONO_BROWSER_ENGINE", "webkit")
         Environment.SetEnvironmentVariable("MONO_WEBKIT_SITES", IO.Path.Combine(Root, "stubs", "sites"))
         Environment.SetEnvironmentVariable("HOST_CONNECTION", Connection.ConnectionString)
         Environment.SetEnvironmentVariable("HOST_USERID", userID.ToString)
         Environment.SetEnvironmentVariable("HOST_INVOICEID", "1")
         Environment.SetEnvironmentVariable("HOST_ETRIPID", "1")
-        Dim host As New HostForm(IO.Path.Combine(Root, project, "bin", "Debug", "net48", name & ".dll"), IO.Path.Combine(Root, "stubs", "Host", "profile.xml"))
+        Dim host As New HostForm(IO.Path.Combine(Root, project, "bin", "Debug", "net48", name & ".dll"), IO.Path.Combine(Root, profile))
         host.Show()
         Pump()
         Return host
@@ -44,6 +44,13 @@ Public Module HostRun
         End While
         Return condition()
     End Function
+
+    ''' <summary>Opens a page in the host's browser and waits until it is complete.</summary>
+    Public Sub Open(ByVal host As HostForm, ByVal url As String)
+        host.Browser.Navigate(url)
+        WaitFor(Function() host.Browser.Url IsNot Nothing AndAlso host.Browser.Url.ToString = url AndAlso host.Browser.ReadyState = WebBrowserReadyState.Complete)
+        Pump()
+    End Sub
 
     Public Sub Pump(Optional ByVal milliseconds As Integer = 300)
         WaitFor(Function() False, 0)

@@ -17,6 +17,7 @@ namespace Mono.WebKit
     {
         IntPtr handle;
         Document document;
+        int loads;
         readonly Navigation navigation;
 
         public WebBrowser() { navigation = new Navigation(this); }
@@ -43,20 +44,23 @@ namespace Mono.WebKit
         // swaps the document in and raises Navigated and DocumentCompleted; Navigate returns first.
         internal void Go(string url)
         {
+            int load = Interlocked.Increment(ref loads);
             Raise(() => LoadStarted?.Invoke(this, new LoadStartedEventArgs(url, "")));
             ThreadPool.QueueUserWorkItem(_ => {
                 string html;
                 try { html = Fetch(url); }
                 catch (System.Exception ex) { html = "<html><head><title>Error</title></head><body>error: " + WebUtility.HtmlEncode(ex.Message) + "</body></html>"; }
                 Raise(() => {
+                    if (load != loads) return;  // a later navigation took its place
                     document = new Document(this, url, html);
                     LoadCommited?.Invoke(this, new LoadCommitedEventArgs(url));
-                    LoadFinished?.Invoke(this, new LoadFinishedEventArgs(url));
                 });
+                Raise(() => { if (load == loads) LoadFinished?.Invoke(this, new LoadFinishedEventArgs(url)); });
             });
         }
 
-        // On the browser's own thread, after the caller has returned.
+        // On the browser's own thread, after the caller has returned; each event apart, as an engine's
+        // notifications come, so a handler that throws does not stop the next one.
         void Raise(Action action)
         {
             var control = Control.FromHandle(handle);

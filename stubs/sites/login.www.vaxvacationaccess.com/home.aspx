@@ -1,0 +1,1 @@
+<html><head><title>Pelririo Vacations (US)</title></head><body>Welcome</body></html>

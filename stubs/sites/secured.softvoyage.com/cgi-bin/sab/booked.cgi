@@ -1,0 +1,1 @@
+<html><head><title>Pelririo Vacations</title></head><body>Thank you</body></html>
