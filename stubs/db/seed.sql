@@ -24,3 +24,8 @@ INSERT INTO Addresses (ProfileID, Address, City, State, PostalCode, Country) VAL
     (901, '10 Bay St', 'Toronto', 'ON', 'M5J 2R8', 'Canada'),
     (902, '20 King St', 'Montreal', 'QC', 'H3B 1A1', 'Canada'),
     (903, '30 Queen St', 'Ottawa', 'ON', 'K1P 5G3', 'Canada');
+
+-- AirCanada's import: the host's invoice and the vendor profile "Air Canada Web" (AC6).
+INSERT INTO IfInvoices (InvoiceID, InvoiceNumber, Refresh) VALUES (1, 'INV1', '0');
+INSERT INTO Profiles (ProfileID, ProfileNumber, FirstName, ProfileType) VALUES (904, 'V904', 'Air Canada Web', 2);
+INSERT INTO VendorDetails (ProfileNumber, ProductCode, CommissionPct) VALUES ('V904', '1', '9');
