@@ -31,9 +31,7 @@ Public Class BookingImportTests
 
     <Fact>
     Public Sub TorsaLixErrorPageShowsTheWrongLoginMessageAndWritesNothing()
-        Environment.SetEnvironmentVariable("MONO_WEBKIT_SITES", IO.Path.Combine(Root, "tests", "sites"))
-        Using host = StartHost("002_TorsaLix/src", "TorsaLix"), dialogs As New Dialogs("OK", "OK")
-            Environment.SetEnvironmentVariable("MONO_WEBKIT_SITES", IO.Path.Combine(Root, "tests", "sites"))
+        Using host = StartHost("002_TorsaLix/src", "TorsaLix", sites:="tests/sites"), dialogs As New Dialogs("OK", "OK")
             Dim events = Recorded(host)
             Click(host, "LoginButton3")
             Assert.Equal({"Wrong login Info or Confirmation number", "Wrong login Info or Confirmation number"}, dialogs.Messages)

@@ -18,9 +18,9 @@ Public Module HostRun
     End Function
 
     ''' <summary>The host example on an add-in (e.g. "001_AirCanada/src", "AirCanada"), as a user of that ID starts it.</summary>
-    Public Function StartHost(ByVal project As String, ByVal name As String, Optional ByVal userID As Integer = 1, Optional ByVal profile As String = "stubs/Host/profile.xml") As HostForm
+    Public Function StartHost(ByVal project As String, ByVal name As String, Optional ByVal userID As Integer = 1, Optional ByVal profile As String = "stubs/Host/profile.xml", Optional ByVal sites As String = "stubs/sites") As HostForm
         Environment.SetEnvironmentVariable("MONO_BROWSER_ENGINE", "webkit")
-        Environment.SetEnvironmentVariable("MONO_WEBKIT_SITES", IO.Path.Combine(Root, "stubs", "sites"))
+        Environment.SetEnvironmentVariable("MONO_WEBKIT_SITES", IO.Path.Combine(Root, sites))
         Environment.SetEnvironmentVariable("HOST_CONNECTION", Connection.ConnectionString)
         Environment.SetEnvironmentVariable("HOST_USERID", userID.ToString)
         Environment.SetEnvironmentVariable("HOST_INVOICEID", "1")

@@ -11,13 +11,13 @@ Public Class PelririoTests
         ResetDatabase()
     End Sub
 
-    Private Shared Function StartPelririo(ByVal supplier As Integer, ByVal ParamArray login As String()) As Host.HostForm
-        Using host = StartHost("005_PelririoVacations/src", "PelririoVacations")
+    Private Shared Function StartPelririo(ByVal supplier As Integer, ByVal login As String(), Optional ByVal sites As String = "stubs/sites") As Host.HostForm
+        Using host = StartHost("005_PelririoVacations/src", "PelririoVacations", sites:=sites)
             host.SupplierList.SelectedIndex = supplier
             TypeIn(host, login)
             Click(host, "LoginButton1")
         End Using
-        Dim started = StartHost("005_PelririoVacations/src", "PelririoVacations", profile:="tests/pelririo-profile.xml")
+        Dim started = StartHost("005_PelririoVacations/src", "PelririoVacations", profile:="tests/pelririo-profile.xml", sites:=sites)
         started.SupplierList.SelectedIndex = supplier
         Return started
     End Function
@@ -28,7 +28,7 @@ Public Class PelririoTests
 
     <Fact>
     Public Sub LogonPageIsFilledAndSubmitted()
-        Using host = StartPelririo(0, "pcc1", "agent", "pw")
+        Using host = StartPelririo(0, {"pcc1", "agent", "pw"})
             Assert.True(WaitFor(Function() host.Browser.Url.AbsolutePath.EndsWith("ages.cgi")))
             Assert.Equal("?pcc=PCC1&username=AGENT&password=pw", host.Browser.Url.Query)
         End Using
@@ -38,9 +38,7 @@ Public Class PelririoTests
     <InlineData("stubs/sites", "https://login.www.vaxvacationaccess.com/home.aspx")>
     <InlineData("tests/sites", "https://login.www.vaxvacationaccess.com/default.aspx")>
     Public Sub UsLoginIsClickedUnlessTheLastTryWasIncorrect(ByVal sites As String, ByVal expected As String)
-        Environment.SetEnvironmentVariable("MONO_WEBKIT_SITES", IO.Path.Combine(Root, sites))
-        Using host = StartPelririo(1, "arc1", "agent", "pw")
-            Environment.SetEnvironmentVariable("MONO_WEBKIT_SITES", IO.Path.Combine(Root, sites))
+        Using host = StartPelririo(1, {"arc1", "agent", "pw"}, sites)
             Assert.True(WaitFor(Function() host.Browser.ReadyState = WebBrowserReadyState.Complete AndAlso host.Browser.Url.ToString.StartsWith(expected)))
             Pump()
             If sites = "stubs/sites" Then
@@ -59,7 +57,7 @@ Public Class PelririoTests
             db.Execute("INSERT INTO PassengerDetails (ProfileID, BirthDate) VALUES (@id, @birth)", CommandType.Text,
                        New Dictionary(Of String, Object) From {{"id", pax.ID}, {"birth", Today.AddYears(-pax.Age).AddDays(-1)}})
         Next
-        Using host = StartPelririo(0, "", "", "")
+        Using host = StartPelririo(0, {"", "", ""})
             Open(host, Site & "ages.cgi")
             Assert.Equal({"a1", "10", "70", ""}, {"nb_adult", "non_adult1", "non_adult2", "non_adult3"}.Select(Function(id) Field(host, id)))
         End Using
@@ -67,7 +65,7 @@ Public Class PelririoTests
 
     <Fact>
     Public Sub PassengerAndPaymentPageIsFilledFromTheProfile()
-        Using host = StartPelririo(0, "", "", "")
+        Using host = StartPelririo(0, {"", "", ""})
             Open(host, Site & "passengers.cgi")
             Assert.Equal({"Mr", "John", "O'neil", "Miss", "Amy", "Mrs", "Rose"}, {"TITLE1", "FIRST_NAME1", "LAST_NAME1", "TITLE2", "FIRST_NAME2", "TITLE3", "FIRST_NAME3"}.Select(Function(id) Field(host, id)))
             Assert.Equal({"12 King Street West", "Toronto", "ON", "M5H 1A1", "CANADA"}, {"ADDRESS", "CITY", "STATE", "POSTAL_CODE", "COUNTRY"}.Select(Function(id) Field(host, id)))
@@ -79,7 +77,7 @@ Public Class PelririoTests
 
     <Fact>
     Public Sub BookingPageIsImported()
-        Using host = StartPelririo(0, "", "", "")
+        Using host = StartPelririo(0, {"", "", ""})
             Dim events = Recorded(host)
             Open(host, Site & "booking.cgi")
             Assert.Equal({"ImportComplete"}, events)
