@@ -12,10 +12,8 @@ Public Class AirCanadaTests
 
     Private Shared Sub SaveLogin(ByVal ParamArray values As String())
         Using host = StartHost("001_AirCanada/src", "AirCanada")
-            For i As Integer = 0 To 3
-                Panel(host, "LoginTextbox" & (i + 1)).Text = values(i)
-            Next
-            CType(Panel(host, "LoginButton1"), Button).PerformClick()
+            TypeIn(host, values)
+            Click(host, "LoginButton1")
         End Using
     End Sub
 
@@ -38,9 +36,6 @@ Public Class AirCanadaTests
             Assert.Equal("AG1", host.Browser.Document.GetElementById("agencyId").GetAttribute("value"))
         End Using
     End Sub
-    Private Shared Function Field(ByVal host As Host.HostForm, ByVal id As String) As String
-        Return host.Browser.Document.GetElementById(id).GetAttribute("value")
-    End Function
 
     <Fact>
     Public Sub PassengerPageIsFilledFromTheProfile()

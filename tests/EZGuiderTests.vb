@@ -19,9 +19,6 @@ Public Class EZGuiderTests
         Return seen
     End Function
 
-    Private Shared Function Field(ByVal host As Host.HostForm, ByVal id As String) As String
-        Return host.Browser.Document.GetElementById(id).GetAttribute("value")
-    End Function
 
     <Fact>
     Public Sub LoginPostsAndOpensTheSupplierPage()

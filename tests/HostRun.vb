@@ -76,6 +76,11 @@ Public Module HostRun
         Next
     End Sub
 
+    ''' <summary>The value of the page's field with that id.</summary>
+    Public Function Field(ByVal host As HostForm, ByVal id As String) As String
+        Return host.Browser.Document.GetElementById(id).GetAttribute("value")
+    End Function
+
     Public Sub Click(ByVal host As HostForm, ByVal button As String)
         CType(Panel(host, button), Button).PerformClick()
     End Sub

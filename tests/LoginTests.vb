@@ -9,13 +9,10 @@ Public Class LoginTests
         ResetDatabase()
     End Sub
 
-    Private Shared Function Typed(ByVal host As Host.HostForm, ByVal ParamArray values As String()) As String()
-        For i As Integer = 0 To values.Length - 1
-            Panel(host, "LoginTextbox" & (i + 1)).Text = values(i)
-        Next
-        CType(Panel(host, "LoginButton1"), Button).PerformClick()
-        Return values
-    End Function
+    Private Shared Sub Typed(ByVal host As Host.HostForm, ByVal ParamArray values As String())
+        TypeIn(host, values)
+        Click(host, "LoginButton1")
+    End Sub
 
     Private Shared Function Shown(ByVal host As Host.HostForm, ByVal count As Integer) As String()
         Return Enumerable.Range(1, count).Select(Function(i) Panel(host, "LoginTextbox" & i).Text).ToArray()

@@ -22,9 +22,6 @@ Public Class PelririoTests
         Return started
     End Function
 
-    Private Shared Function Field(ByVal host As Host.HostForm, ByVal id As String) As String
-        Return host.Browser.Document.GetElementById(id).GetAttribute("value")
-    End Function
 
     <Fact>
     Public Sub LogonPageIsFilledAndSubmitted()
