@@ -128,11 +128,10 @@ Namespace Travcom.Common
     End Class
 
     Public Class UrlBuilder
-        Public ReadOnly Property Url As String
         Public ReadOnly Property Query As New QueryCollection
 
+        ' The caller posts the query to the address itself: only the query is built here.
         Public Sub New(ByVal url As String)
-            Me.Url = url
         End Sub
 
         ''' <summary>Name to value; ToString gives "?name=value&amp;..." URL-encoded.</summary>

@@ -5,9 +5,6 @@ Namespace Travcom
     Public Class ConnectionInfo
         Public Property ConnectionString As String
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal connectionString As String)
             Me.ConnectionString = connectionString
         End Sub

@@ -109,7 +109,7 @@ namespace Mono.WebKit
         public int ClientHeight => throw new NotSupportedException();
         public int ClientWidth => throw new NotSupportedException();
         public System.IO.Stream ContentStream => throw new NotSupportedException();
-        public bool Disabled { get => HasAttribute("disabled"); set => throw new NotSupportedException(); }
+        public bool Disabled { get => throw new NotSupportedException(); set => throw new NotSupportedException(); }
         public int OffsetHeight => throw new NotSupportedException();
         public int OffsetLeft => throw new NotSupportedException();
         public IElement OffsetParent => throw new NotSupportedException();
@@ -119,7 +119,7 @@ namespace Mono.WebKit
         public int ScrollLeft { get => throw new NotSupportedException(); set => throw new NotSupportedException(); }
         public int ScrollTop { get => throw new NotSupportedException(); set => throw new NotSupportedException(); }
         public int ScrollWidth => throw new NotSupportedException();
-        public string Style { get => GetAttribute("style"); set => throw new NotSupportedException(); }
+        public string Style { get => throw new NotSupportedException(); set => throw new NotSupportedException(); }
         public int TabIndex { get => throw new NotSupportedException(); set => throw new NotSupportedException(); }
     }
 
