@@ -463,7 +463,7 @@ Public Class Addin
                         dic.Clear()
                     ElseIf nodeType = "Element" Then
                         xmlreader.MoveToElement()
-                        Value = Replace(xmlreader.ReadString.ToString, "'", "`")
+                        Value = xmlreader.ReadString.ToString.Replace("'", "`")
                         dic.Add(Name, Value)
                         xmlreader.MoveToElement()
                     End If

@@ -120,7 +120,7 @@ Public Class Addin
     End Property
 
     Public Sub Browser_BeforeNavigate(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserNavigatingEventArgs) Implements IAddin.Browser_BeforeNavigate
-        If DirectCast(sender, Windows.Forms.WebBrowser).Url.AbsolutePath = "/Trams" And m_Imported = False Then
+        If DirectCast(sender, Windows.Forms.WebBrowser).Document IsNot Nothing AndAlso DirectCast(sender, Windows.Forms.WebBrowser).Url.AbsolutePath = "/Trams" And m_Imported = False Then
             'Next page
             m_Imported = True
             pb.Close()
@@ -478,7 +478,7 @@ Public Class Addin
 
                     ElseIf reservationType = "Element" Then
                         reader.MoveToElement()
-                        readValue = Replace(reader.ReadString.ToString, "'", "`")
+                        readValue = reader.ReadString.ToString.Replace("'", "`")
                         nodeData.Add(nodeName, readValue)
                         reader.MoveToElement()
                     End If

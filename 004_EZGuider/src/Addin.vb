@@ -82,7 +82,7 @@ Public Class Addin
 
     Public Property eTripID() As Integer Implements Travcom.Interface.IAddin.eTripID
         Get
-            Return -1
+            Return m_eTripID
         End Get
         Set(ByVal value As Integer)
             m_eTripID = value
@@ -301,8 +301,6 @@ Public Class Addin
         strURL.Query("SerialNo") = "1"
         strURL.Query("ProfileNo") = Profile.ProfileNumber
         strURL.Query("InterfaceID") = "1"
-        ' The eTripID getter always returns -1, so this field is always "-1" whatever value
-        ' was set.
         strURL.Query("RescardNo") = eTripID.ToString
         strURL.Query("Group") = ""
         strURL.Query("Region") = ""

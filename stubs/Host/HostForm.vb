@@ -116,6 +116,7 @@ Public Module Program
         ' Mono's WebBrowser has no engine of its own here: the stand-in engine mono-webkit lies next to Host.exe.
         If Environment.GetEnvironmentVariable("MONO_BROWSER_ENGINE") Is Nothing Then Environment.SetEnvironmentVariable("MONO_BROWSER_ENGINE", "webkit")
         Dim profileFile As String = If(args.Length > 1, args(1), IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "profile.xml"))
+        AddHandler Application.ThreadException, Sub(sender, e) Console.WriteLine("Error: " & e.Exception.Message)
         Application.Run(New HostForm(args(0), profileFile))
     End Sub
 End Module
