@@ -7,8 +7,9 @@ Public Class BookingImportTests
         ResetDatabase()
     End Sub
 
+    ' The page's CLIENTGST is empty: Tax3 0.
     Private Shared Sub AssertBookingWritten(ByVal vendor As String, ByVal vendorName As String, ByVal confirmation As String)
-        Assert.Equal({vendor & "|11/20/2026|" & confirmation & "|" & confirmation & "RL|2500|325|250|12.5|16.25|12/15/2026|12/22/2026|2|0|1"},
+        Assert.Equal({vendor & "|11/20/2026|" & confirmation & "|" & confirmation & "RL|2500|325|250|12.5|0|12/15/2026|12/22/2026|2|0|1"},
                      Rows("SELECT VendorNumber, ReservationDate, TicketNumber, RecordLocator, PublishedFare, Tax1, CommissionAmount, VATonCommission, Tax3, FromDate, ToDate, NumberOfPassengers, Status, eTripID FROM Reservations"))
         Assert.Equal({"14|" & vendorName & "|||", "10|Sun Air|YYZ|CUN|", "12|Hotel Playa|||800", "14|Cancun Transfers|||200", "14|Mayan Ruins Tour|||150"},
                      Rows("SELECT TravelType, VendorName, FromCityCode, ToCityCode, BaseFare FROM ReservationDetails ORDER BY ReservationDetailID"))
@@ -20,7 +21,7 @@ Public Class BookingImportTests
         Assert.Equal(2, Rows("SELECT * FROM ReservationPassengers p JOIN eTripPassengers e ON e.eTripPassengerID::text = p.BookingPassengerID").Length)
     End Sub
 
-    <Fact>
+    <Fact, CommaDecimals>
     Public Sub TorsaLixImportsTheBookingPage()
         Using host = StartHost("002_TorsaLix/src", "TorsaLix")
             Dim events = Recorded(host)
@@ -45,6 +46,7 @@ Public Class BookingImportTests
     <Theory>
     <InlineData("Yes")>
     <InlineData("No")>
+    <CommaDecimals>
     Public Sub PriteVelImportsTheTramsBookingWhenAsked(ByVal answer As String)
         Using host = StartHost("003_PriteVelAddin/src", "PriteVelAddin"), dialogs As New Dialogs(answer)
             Dim events = Recorded(host)
@@ -55,6 +57,20 @@ Public Class BookingImportTests
             Assert.Equal("LoginID=joe&Password=pw&ConfirmationNo=PV7001", host.Browser.Url.Query.TrimStart("?"c))
         End Using
         If answer = "Yes" Then AssertBookingWritten("V902", "PriteVel Tours", "PV7001") Else Assert.Empty(Rows("SELECT * FROM Reservations"))
+    End Sub
+
+    <Fact>
+    Public Sub PriteVelStopsWhenTheVendorCodeIsNotOnFile()
+        Dim db As New Travcom.Common.Data(Connection)
+        db.Execute("UPDATE Profiles SET InterfaceCode = 'XXXX' WHERE ProfileNumber = 'V902'", CommandType.Text, Nothing)
+        Using host = StartHost("003_PriteVelAddin/src", "PriteVelAddin"), dialogs As New Dialogs("Yes")
+            Dim events = Recorded(host)
+            TypeIn(host, "joe", "pw", "PV7001")
+            Click(host, "LoginButton3")
+            Assert.True(WaitFor(Function() events.Count > 0))
+            Assert.Equal({"ImportError: Vendor code [PRTV] does not exist: Vendor code [PRTV] does not exist"}, events)
+        End Using
+        Assert.Empty(Rows("SELECT * FROM Reservations"))
     End Sub
 
     <Fact>

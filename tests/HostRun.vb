@@ -90,7 +90,7 @@ Public Module HostRun
         Dim result As New List(Of String)
         Using reader As IDataReader = New Data(Connection).CreateDataReader(sql, CommandType.Text, Nothing)
             While reader.Read()
-                result.Add(String.Join("|", Enumerable.Range(0, reader.FieldCount).Select(Function(i) reader(i).ToString)))
+                result.Add(String.Join("|", Enumerable.Range(0, reader.FieldCount).Select(Function(i) Convert.ToString(reader(i), Globalization.CultureInfo.InvariantCulture))))
             End While
         End Using
         Return result.ToArray()
@@ -104,6 +104,22 @@ Public Module HostRun
         Next
     End Sub
 End Module
+
+''' <summary>Runs a test as on a machine whose decimal separator is a comma (fr-CA).</summary>
+Public Class CommaDecimalsAttribute
+    Inherits Xunit.Sdk.BeforeAfterTestAttribute
+
+    Private m_Culture As Globalization.CultureInfo
+
+    Public Overrides Sub Before(ByVal methodUnderTest As Reflection.MethodInfo)
+        m_Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-CA")
+    End Sub
+
+    Public Overrides Sub After(ByVal methodUnderTest As Reflection.MethodInfo)
+        Threading.Thread.CurrentThread.CurrentCulture = m_Culture
+    End Sub
+End Class
 
 ''' <summary>Answers the dialogs the add-in opens, in order: a button's text ("Yes", "No", "OK"), or
 ''' "text>OK" to type the text first. Messages keeps each message box's text.</summary>

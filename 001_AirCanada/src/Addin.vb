@@ -148,6 +148,7 @@ Partial Friend Class Addin
         Try
             AddHandler DirectCast(sender, WebBrowser).Document.Click, AddressOf Document_DebugClick
             AddHandler DirectCast(sender, WebBrowser).Document.MouseOver, AddressOf Document_MouseOver
+            RemoveHandler DirectCast(sender, WebBrowser).DocumentTitleChanged, AddressOf Browser_DocumentTitleChanged
             AddHandler DirectCast(sender, WebBrowser).DocumentTitleChanged, AddressOf Browser_DocumentTitleChanged
         Catch ex As Exception
         End Try
@@ -1016,6 +1017,7 @@ Partial Friend Class Addin
 #End Region
 
     Private Sub StartTimer()
+        If oTimer IsNot Nothing Then oTimer.Dispose()
         oTimer = New Timer
         oTimer.Enabled = True
         oTimer.Interval = 2000

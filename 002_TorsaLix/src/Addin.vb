@@ -84,7 +84,7 @@ Public Class Addin
             m_InvoiceID = Value
         End Set
         Get
-            Return -1
+            Return m_InvoiceID
         End Get
     End Property
 
@@ -173,7 +173,7 @@ Public Class Addin
     ' HTML page of the booking (typicaly by clicking Get Booking)
 
     Private Sub GetBooking(ByVal parentCtrl As System.Windows.Forms.Control)
-        Dim Browser As New WebBrowser
+        Dim Browser As WebBrowser
         Browser = Control.FromHandle(m_BrowserHandle)
         ' TorsaLix Usage
         Dim Account As String
@@ -185,7 +185,7 @@ Public Class Addin
         Password = parentCtrl.Controls("LoginTextbox3").Text
         confirmationNo = parentCtrl.Controls("LoginTextbox4").Text
         Dim strURL As String = "https://www.torsalix.ca/ccisys/getpostbookinfonew.asp?" & _
-               "username=" & Username & "&password=" & Password & "&acct=" & Account & "&ConfirmationNo=" & confirmationNo
+               "username=" & Uri.EscapeDataString(Username) & "&password=" & Uri.EscapeDataString(Password) & "&acct=" & Uri.EscapeDataString(Account) & "&ConfirmationNo=" & Uri.EscapeDataString(confirmationNo)
 
         Browser.Navigate(strURL)
         Application.DoEvents()
@@ -286,8 +286,11 @@ Public Class Addin
                             VendorNumber = rsDestination("ProfileNumber").ToString
                             VendorAddress = rsDestination("Address").ToString.Replace("'", "`")
                             VendorPhone = rsDestination("PhoneNumber1").ToString.Replace("'", "`")
+                            rsDestination.Close()
                         Else
+                            rsDestination.Close()
                             strErr = "Vendor code [" & ExtFunctions.Mid(dic("VENDORCODE").ToString, 1, 4) & "] does not exist"
+                            Throw New Exception(strErr)
                         End If
                         Dim ReservationDate As String = ""
                         Dim PublishedFare As String = "0"
@@ -309,7 +312,7 @@ Public Class Addin
                                         ExtFunctions.Mid(dic("ENDDATE").ToString, 3, 2) & "/" & _
                                         ExtFunctions.Mid(dic("ENDDATE").ToString, 5, 0)
                         If IsNumeric(dic("TOTALBASE")) Then
-                            PublishedFare = CType(dic("TOTALBASE"), Double) / 100
+                            PublishedFare = (CType(dic("TOTALBASE"), Double) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
 
                         sSQL = "INSERT INTO Reservations " & _
@@ -319,8 +322,8 @@ Public Class Addin
                             "      NumberOfPassengers, Status, eTripID, Ranking, SubmitTo, ProductCode, FareType, " & _
                             "      CurrencyCode, VatCode) " & _
                             " VALUES ('" & VendorNumber & "', '" & VendorAddress & "', '" & VendorPhone & "', '" & dic("VENDORNAME").ToString & "', '" & ReservationDate & "', '" & dic("CONFIRMATIONNUMBER").ToString & "', '" & dic("RECORDLOCATOR").ToString & "', " & _
-                            "'" & dic("INVOICEREMARKS").ToString & "', " & PublishedFare & ", " & PublishedFare & ", " & PublishedFare & ", " & PublishedFare & ", " & CType(dic("TOTALTAX"), Double) / 100 & ", " & _
-                            CType(dic("TOTALCOMMISSION"), Double) / 100 & ", " & CType(dic("COMMGST"), Double) / 100 & ", " & CType(dic("CLIENTGST"), Double) / 100 & ", '" & FromDate & "', '" & ToDate & "', '" & dic("DURATION").ToString & "', '" & dic("NOOFPAX").ToString & "', " & _
+                            "'" & dic("INVOICEREMARKS").ToString & "', " & PublishedFare & ", " & PublishedFare & ", " & PublishedFare & ", " & PublishedFare & ", " & (Val(dic("TOTALTAX")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & _
+                            (Val(dic("TOTALCOMMISSION")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & (Val(dic("COMMGST")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & (Val(dic("CLIENTGST")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & FromDate & "', '" & ToDate & "', '" & dic("DURATION").ToString & "', '" & dic("NOOFPAX").ToString & "', " & _
                             "'" & Status & "', '" & CType(eTripID, String) & "', '0', '1', '1', '0', " & _
                             "'CAD', 'XG'); SELECT @@IDENTITY AS 'Identity'"
                         ReservationID = dbinvoice.ExecuteScalar(sSQL).ToString
@@ -406,13 +409,13 @@ Public Class Addin
                         vendorPhone2 = dic("ADDRPHONE").ToString
 
                         If IsNumeric(dic("SPBASE")) Then
-                            BaseFare = CType(dic("SPBASE"), Double) / 100
+                            BaseFare = (CType(dic("SPBASE"), Double) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
                         If IsNumeric(dic("TAX")) Then
-                            Taxes = CType(dic("TAX"), Double) / 100
+                            Taxes = (CType(dic("TAX"), Double) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
                         If IsNumeric(dic("COMMISSION")) Then
-                            Commission = CType(dic("COMMISSION"), Double) / 100
+                            Commission = (CType(dic("COMMISSION"), Double) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
                         If dic("PROVIDERTYPE").ToString = "1" Then
                             sSQL = "INSERT INTO ReservationDetails (ReservationID, BaseFare, VendorAddress, VendorPhone, " & _

@@ -73,7 +73,7 @@ Public Class Addin
 
     Public Property InvoiceID() As Integer Implements IAddin.InvoiceID
         Get
-            Return -1
+            Return m_InvoiceID
         End Get
         Set(ByVal value As Integer)
             m_InvoiceID = value
@@ -289,8 +289,11 @@ Public Class Addin
                             vdCode = recData.Item("ProfileNumber").ToString
                             vdAddress = recData.Item("Address").ToString.Replace("'", "`")
                             vdPhone = recData.Item("PhoneNumber1").ToString.Replace("'", "`")
+                            recData.Close()
                         Else
+                            recData.Close()
                             currentLocation = "Vendor code [" & ExtFunctions.Mid(nodeData.Item("VENDORCODE").ToString, 1, 4) & "] does not exist"
+                            Throw New Exception(currentLocation)
                         End If
 
                         reservationDate = "" : recordLocator = "0" : transactionStartDate = ""
@@ -304,7 +307,7 @@ Public Class Addin
                         transactionEndDate = "" & ExtFunctions.Mid(nodeData.Item("ENDDATE").ToString, 1, 2) & "/" & ExtFunctions.Mid(nodeData.Item("ENDDATE").ToString, 3, 2) & "/" & ExtFunctions.Mid(nodeData.Item("ENDDATE").ToString, 5, 0)
 
                         If IsNumeric(nodeData.Item("TOTALBASE")) Then
-                            recordLocator = CDbl(nodeData.Item("TOTALBASE")) / 100
+                            recordLocator = (CDbl(nodeData.Item("TOTALBASE")) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
 
                         ' Insert Reservation
@@ -319,8 +322,8 @@ Public Class Addin
                             "'" & nodeData.Item("VENDORNAME").ToString & "', '" & reservationDate & "', " & _
                             "'" & nodeData.Item("CONFIRMATIONNUMBER").ToString & "', '" & nodeData.Item("RECORDLOCATOR").ToString & "', '" & nodeData.Item("INVOICEREMARKS").ToString & "', " & _
                             "" & recordLocator & ", " & recordLocator & ", " & recordLocator & ", " & recordLocator & "," & _
-                            " " & (CDbl(nodeData.Item("TOTALTAX")) / 100) & ", " & (CDbl(nodeData.Item("TOTALCOMMISSION")) / 100) & ", " & _
-                            "" & (CDbl(nodeData.Item("COMMGST")) / 100) & ", " & (CDbl(nodeData.Item("CLIENTGST")) / 100) & ", '" & transactionStartDate & "', '" & transactionEndDate & "', " & _
+                            " " & (Val(nodeData.Item("TOTALTAX")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & (Val(nodeData.Item("TOTALCOMMISSION")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & _
+                            "" & (Val(nodeData.Item("COMMGST")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & (Val(nodeData.Item("CLIENTGST")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & transactionStartDate & "', '" & transactionEndDate & "', " & _
                             "'" & nodeData.Item("DURATION").ToString & "', " & _
                             "'" & nodeData.Item("NOOFPAX").ToString & "', '" & reservationStatus & "', '" & Me.eTripID & "', " & _
                             "'0', '1', '1', '0', 'CAD', 'XG'); SELECT @@IDENTITY AS 'Identity'"
@@ -417,13 +420,13 @@ Public Class Addin
                         phone = nodeData.Item("ADDRPHONE").ToString
 
                         If IsNumeric(nodeData.Item("SPBASE")) Then
-                            bf = (CDbl(nodeData.Item("SPBASE")) / 100)
+                            bf = (CDbl(nodeData.Item("SPBASE")) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
                         If IsNumeric(nodeData.Item("TAX")) Then
-                            tx = CDbl(nodeData.Item("TAX")) / 100
+                            tx = (CDbl(nodeData.Item("TAX")) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
                         If IsNumeric(nodeData.Item("COMMISSION")) Then
-                            cm = CDbl(nodeData.Item("COMMISSION")) / 100
+                            cm = (CDbl(nodeData.Item("COMMISSION")) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
 
                         ' Transfer, Hotel or Car

@@ -73,7 +73,7 @@ Public Class Addin
 
     Public Property InvoiceID() As Integer Implements Travcom.Interface.IAddin.InvoiceID
         Get
-            Return -1
+            Return m_InvoiceID
         End Get
         Set(ByVal Value As Integer)
             m_InvoiceID = Value

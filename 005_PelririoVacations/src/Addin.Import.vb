@@ -44,6 +44,7 @@ Partial Public Class Addin
                         vendorPhone = reader("PhoneNumber1").ToString
                     Else
                         currentSection = "Vendor code [" & vendorCode & "] does not exist"
+                        Throw New Exception(currentSection)
                     End If
                 End Using
 

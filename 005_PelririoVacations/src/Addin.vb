@@ -137,7 +137,7 @@ Partial Public Class Addin
     ''---------------------------------------------------------------------------------------------------------------------
     Public Property InvoiceID() As Integer Implements Travcom.Interface.IAddin.InvoiceID
         Get
-            Return -1
+            Return m_InvoiceID
         End Get
         Set(ByVal value As Integer)
             m_InvoiceID = value
@@ -575,7 +575,7 @@ Partial Public Class Addin
             End If
 
         Catch ex As Exception
-            ' Unlike the other fill methods, a failure here is shown to the user in full.
+            ' As in the ages and passenger fills, a failure here is shown to the user in full.
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -633,6 +633,7 @@ Partial Public Class Addin
             setDropdownItem(GetElementByName(paxForm, adultCountName), adultCount.ToString, "")
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
         End Try
 
@@ -710,7 +711,7 @@ Partial Public Class Addin
                 With pax
                     ' GetElementByName returns Nothing for a missing field, and SetAttribute
                     ' on it throws. The Try then ends the whole fill, so every field after a
-                    ' missing one stays empty.
+                    ' missing one stays empty, and the error is shown.
                     GetElementByName(paxForm, lastNameFieldName & CStr(paxCount)).SetAttribute("value", ExtFunctions.ProperCase(.LastName))
                     GetElementByName(paxForm, firstNameFieldName & CStr(paxCount)).SetAttribute("value", ExtFunctions.ProperCase(.FirstName))
                 End With
@@ -754,6 +755,7 @@ Partial Public Class Addin
             setDropdownItem(GetElementByName(paxForm, cardExpireYearFieldName & CStr(1)), paxInfo.CreditCard.ExpireYear, "value")
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
         End Try
 
