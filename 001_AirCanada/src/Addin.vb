@@ -159,10 +159,10 @@ Partial Friend Class Addin
     Private Sub Browser_DocumentTitleChanged(ByVal sender As Object, ByVal e As EventArgs)
         With DirectCast(sender, WebBrowser)
             If InStr(.DocumentTitle, "Who is travelling") > 0 Or InStr(.DocumentTitle, "Billing") > 0 Then
-                DirectCast(Control.FromHandle(Me.btnFillForm_Handle), Control).Text = "Fill Form"
+                Control.FromHandle(Me.btnFillForm_Handle).Text = "Fill Form"
                 StartTimer()
             ElseIf InStr(.DocumentTitle, "Booking Confirmation") > 0 Then
-                DirectCast(Control.FromHandle(Me.btnFillForm_Handle), Control).Text = "Import"
+                Control.FromHandle(Me.btnFillForm_Handle).Text = "Import"
                 StartTimer()
             End If
         End With
@@ -288,10 +288,10 @@ Partial Friend Class Addin
         Dim strHTML As String
         Dim objData As New Travcom.Common.Data(Me.Connection)
 
-        Dim ConfirmNum, FirstName, LastName, City As String
+        Dim ConfirmNum, ContactName, ContactEmail, ContactPhone As String
         Dim FltNum() As String
-        Dim FltNumT() As String
-        Dim PaxDetailT() As String
+        Dim PaxName() As String
+        Dim PaxType() As String
         Dim FltDeparture() As String
         Dim FltDate() As String
         Dim FltArrival() As String
@@ -299,14 +299,14 @@ Partial Friend Class Addin
         Dim InFlt() As String
         Dim FltDuration() As String
         Dim FltClass() As String
-        Dim iPaxCount As Short
+        Dim iFlt As Short
         Dim Price, FirstAirfare, SecondAirfare As String
         Dim GSTTax, QSTTax, PaxNumber As String
-        Dim TaxA As Integer
-        Dim StringStart As Integer
+        Dim iPax As Integer
+        Dim PosEnd As Integer
         Dim strLen As Integer
         Dim DepartureDate, ReturnDate As Date
-        Dim PassengersB As Integer
+        Dim PosStart As Integer
         Dim StringText As String
         Dim Paxs As Travcom.Common.Profile = Nothing
 
@@ -332,50 +332,50 @@ Partial Friend Class Addin
         objDocument = DirectCast(System.Windows.Forms.Control.FromHandle(Me.m_BrowserHandle), WebBrowser).Document
 
         Try
-            ConfirmNum = objDocument.GetElementById("bookingReferenceNumber").InnerHtml.ToString
-            FirstName = objDocument.GetElementById("qaid_spa_name").InnerHtml.ToString
-            LastName = objDocument.GetElementById("qaid_spa_email").InnerHtml.ToString
-            City = objDocument.GetElementById("qaid_spa_phone").InnerHtml.ToString
+            ConfirmNum = objDocument.GetElementById("bookingReferenceNumber").InnerHtml
+            ContactName = objDocument.GetElementById("qaid_spa_name").InnerHtml
+            ContactEmail = objDocument.GetElementById("qaid_spa_email").InnerHtml
+            ContactPhone = objDocument.GetElementById("qaid_spa_phone").InnerHtml
 
-            iPaxCount = 0
+            iFlt = 0
 
-            While Not objDocument.GetElementById("qaid_spa_flightnum_flight" & iPaxCount) Is Nothing
-                ReDim Preserve FltNum(iPaxCount)
-                ReDim Preserve FltDeparture(iPaxCount)
-                ReDim Preserve FltDate(iPaxCount)
-                ReDim Preserve FltArrival(iPaxCount)
-                ReDim Preserve FltArrDate(iPaxCount)
-                ReDim Preserve InFlt(iPaxCount)
-                ReDim Preserve FltDuration(iPaxCount)
-                ReDim Preserve FltClass(iPaxCount)
+            While Not objDocument.GetElementById("qaid_spa_flightnum_flight" & iFlt) Is Nothing
+                ReDim Preserve FltNum(iFlt)
+                ReDim Preserve FltDeparture(iFlt)
+                ReDim Preserve FltDate(iFlt)
+                ReDim Preserve FltArrival(iFlt)
+                ReDim Preserve FltArrDate(iFlt)
+                ReDim Preserve InFlt(iFlt)
+                ReDim Preserve FltDuration(iFlt)
+                ReDim Preserve FltClass(iFlt)
 
-                FltNum(iPaxCount) = Trim(objDocument.GetElementById("qaid_spa_flightnum_flight" & iPaxCount).InnerHtml.ToString)
-                FltNum(iPaxCount) = ExtFunctions.Mid(FltNum(iPaxCount), 2, 0)
-                FltDeparture(iPaxCount) = Replace(objDocument.GetElementById("qaid_spa_from_flight" & iPaxCount).InnerHtml.ToString, "<BR>", "")
-                FltDate(iPaxCount) = Trim(Replace(objDocument.GetElementById("qaid_spa_from_date_flight" & iPaxCount).InnerHtml.ToString, "<BR>", ""))
-                FltArrival(iPaxCount) = Replace(objDocument.GetElementById("qaid_spa_to_flight" & iPaxCount).InnerHtml.ToString, "<BR>", "")
-                FltArrDate(iPaxCount) = Trim(Replace(objDocument.GetElementById("qaid_spa_to_date_flight" & iPaxCount).InnerHtml.ToString, "<BR>", ""))
-                InFlt(iPaxCount) = Replace(objDocument.GetElementById("qaid_spa_stops_flight" & iPaxCount).InnerHtml.ToString, "<BR>", "")
-                FltDuration(iPaxCount) = Replace(objDocument.GetElementById("qaid_spa_duration_flight" & iPaxCount).InnerHtml.ToString, "<BR>", "")
-                FltClass(iPaxCount) = Replace(objDocument.GetElementById("qaid_spa_fare_type_flight" & iPaxCount).InnerHtml.ToString, "<BR>", "")
+                FltNum(iFlt) = Trim(objDocument.GetElementById("qaid_spa_flightnum_flight" & iFlt).InnerHtml)
+                FltNum(iFlt) = ExtFunctions.Mid(FltNum(iFlt), 2, 0)
+                FltDeparture(iFlt) = Replace(objDocument.GetElementById("qaid_spa_from_flight" & iFlt).InnerHtml, "<BR>", "")
+                FltDate(iFlt) = Trim(Replace(objDocument.GetElementById("qaid_spa_from_date_flight" & iFlt).InnerHtml, "<BR>", ""))
+                FltArrival(iFlt) = Replace(objDocument.GetElementById("qaid_spa_to_flight" & iFlt).InnerHtml, "<BR>", "")
+                FltArrDate(iFlt) = Trim(Replace(objDocument.GetElementById("qaid_spa_to_date_flight" & iFlt).InnerHtml, "<BR>", ""))
+                InFlt(iFlt) = Replace(objDocument.GetElementById("qaid_spa_stops_flight" & iFlt).InnerHtml, "<BR>", "")
+                FltDuration(iFlt) = Replace(objDocument.GetElementById("qaid_spa_duration_flight" & iFlt).InnerHtml, "<BR>", "")
+                FltClass(iFlt) = Replace(objDocument.GetElementById("qaid_spa_fare_type_flight" & iFlt).InnerHtml, "<BR>", "")
 
-                If iPaxCount = 0 Then
-                    DepartureDate = ExtFunctions.Mid(FltDate(iPaxCount), 1, 15)
+                If iFlt = 0 Then
+                    DepartureDate = ExtFunctions.Mid(FltDate(iFlt), 1, 15)
                 End If
 
-                If DepartureDate > ExtFunctions.Mid(FltArrDate(iPaxCount), 1, 15) Then
-                    DepartureDate = ExtFunctions.Mid(FltDate(iPaxCount), 1, 15)
+                If DepartureDate > ExtFunctions.Mid(FltArrDate(iFlt), 1, 15) Then
+                    DepartureDate = ExtFunctions.Mid(FltDate(iFlt), 1, 15)
                 End If
 
-                If ReturnDate < ExtFunctions.Mid(FltDate(iPaxCount), 1, 15) Then
-                    ReturnDate = ExtFunctions.Mid(FltDate(iPaxCount), 1, 15)
+                If ReturnDate < ExtFunctions.Mid(FltDate(iFlt), 1, 15) Then
+                    ReturnDate = ExtFunctions.Mid(FltDate(iFlt), 1, 15)
                 End If
 
-                iPaxCount = iPaxCount + 1
+                iFlt = iFlt + 1
             End While
-            iPaxCount = iPaxCount - 1
-            Price = Replace(objDocument.GetElementById("qaid_spa_total_price").InnerHtml.ToString, "<BR>", "")
-            strHTML = objDocument.Body.OuterHtml.ToString
+            iFlt = iFlt - 1
+            Price = Replace(objDocument.GetElementById("qaid_spa_total_price").InnerHtml, "<BR>", "")
+            strHTML = objDocument.Body.OuterHtml
 
             RaiseEvent ProfileRequest(Paxs, Nothing)
             oProgBar.Value += 10
@@ -404,7 +404,7 @@ Partial Friend Class Addin
                         "0, " &
                         "'')"
 
-            StringText = ConfirmNum & vbNewLine & FirstName & vbNewLine & LastName & vbNewLine & City & vbNewLine & FltNum(0) & vbNewLine & FltDeparture(0) & vbNewLine & FltDate(0) & vbNewLine & FltArrival(0) & vbNewLine & FltArrDate(0) & vbNewLine & InFlt(0) & vbNewLine & FltDuration(0) & vbNewLine & FltClass(0) & vbNewLine & Price
+            StringText = ConfirmNum & vbNewLine & ContactName & vbNewLine & ContactEmail & vbNewLine & ContactPhone & vbNewLine & FltNum(0) & vbNewLine & FltDeparture(0) & vbNewLine & FltDate(0) & vbNewLine & FltArrival(0) & vbNewLine & FltArrDate(0) & vbNewLine & InFlt(0) & vbNewLine & FltDuration(0) & vbNewLine & FltClass(0) & vbNewLine & Price
 
             strHTML = Replace(strHTML, vbNewLine, "")
             strHTML = Replace(strHTML, vbCr, "")
@@ -424,83 +424,83 @@ Partial Friend Class Addin
             strHTML = Replace(strHTML, "<STRONG>", "")
             strHTML = Replace(strHTML, "</STRONG>", "")
 
-            PassengersB = 1
-            StringStart = 1
-            TaxA = -1
+            PosStart = 1
+            PosEnd = 1
+            iPax = -1
             Dim arrPax(100) As String
 
-            Do While PassengersB <> 0
-                TaxA = TaxA + 1
-                PassengersB = InStr(StringStart, strHTML, "Name:")
+            Do While PosStart <> 0
+                iPax = iPax + 1
+                PosStart = InStr(PosEnd, strHTML, "Name:")
 
-                If PassengersB = 0 Then Exit Do
+                If PosStart = 0 Then Exit Do
 
-                PassengersB = InStr(PassengersB, strHTML, "spacingright")
-                StringStart = InStr(PassengersB + 12, strHTML, "<")
-                strLen = StringStart - 1 - (PassengersB + 13)
+                PosStart = InStr(PosStart, strHTML, "spacingright")
+                PosEnd = InStr(PosStart + 12, strHTML, "<")
+                strLen = PosEnd - 1 - (PosStart + 13)
 
-                ReDim Preserve FltNumT(TaxA)
-                FltNumT(TaxA) = ExtFunctions.Mid(strHTML, PassengersB + 13, strLen)
-                StringText = StringText & vbNewLine & FltNumT(TaxA)
+                ReDim Preserve PaxName(iPax)
+                PaxName(iPax) = ExtFunctions.Mid(strHTML, PosStart + 13, strLen)
+                StringText = StringText & vbNewLine & PaxName(iPax)
 
-                PassengersB = InStr(StringStart, strHTML, "spacingright")
-                StringStart = InStr(PassengersB + 12, strHTML, "<")
-                strLen = StringStart - 1 - (PassengersB + 13)
+                PosStart = InStr(PosEnd, strHTML, "spacingright")
+                PosEnd = InStr(PosStart + 12, strHTML, "<")
+                strLen = PosEnd - 1 - (PosStart + 13)
 
-                ReDim Preserve PaxDetailT(TaxA)
-                PaxDetailT(TaxA) = ExtFunctions.Mid(strHTML, PassengersB + 13, strLen)
-                StringText = StringText & vbNewLine & PaxDetailT(TaxA)
-                arrPax(44 + TaxA) = "|" & FltNumT(TaxA) & "||||||"
+                ReDim Preserve PaxType(iPax)
+                PaxType(iPax) = ExtFunctions.Mid(strHTML, PosStart + 13, strLen)
+                StringText = StringText & vbNewLine & PaxType(iPax)
+                arrPax(44 + iPax) = "|" & PaxName(iPax) & "||||||"
             Loop
 
             oProgBar.Value += 10
-            PassengersB = InStr(StringStart, strHTML, "Departing airfare")
+            PosStart = InStr(PosEnd, strHTML, "Departing airfare")
             FirstAirfare = "0"
 
-            If PassengersB <> 0 Then
-                PassengersB = InStr(PassengersB + 1, strHTML, "<TH")
-                StringStart = InStr(PassengersB + 1, strHTML, "</TH")
-                FirstAirfare = ExtFunctions.Mid(strHTML, PassengersB + 15, StringStart - PassengersB - 15)
+            If PosStart <> 0 Then
+                PosStart = InStr(PosStart + 1, strHTML, "<TH")
+                PosEnd = InStr(PosStart + 1, strHTML, "</TH")
+                FirstAirfare = ExtFunctions.Mid(strHTML, PosStart + 15, PosEnd - PosStart - 15)
             End If
             oProgBar.Value += 5
 
-            PassengersB = InStr(StringStart, strHTML, "Returning airfare")
+            PosStart = InStr(PosEnd, strHTML, "Returning airfare")
             SecondAirfare = "0"
 
-            If PassengersB <> 0 Then
-                PassengersB = InStr(PassengersB + 1, strHTML, "<TH")
-                StringStart = InStr(PassengersB + 1, strHTML, "</TH")
-                SecondAirfare = ExtFunctions.Mid(strHTML, PassengersB + 15, StringStart - PassengersB - 15)
+            If PosStart <> 0 Then
+                PosStart = InStr(PosStart + 1, strHTML, "<TH")
+                PosEnd = InStr(PosStart + 1, strHTML, "</TH")
+                SecondAirfare = ExtFunctions.Mid(strHTML, PosStart + 15, PosEnd - PosStart - 15)
             End If
             oProgBar.Value += 5
 
-            PassengersB = InStr(StringStart, strHTML, "Canada Goods and Services Tax")
+            PosStart = InStr(PosEnd, strHTML, "Canada Goods and Services Tax")
             GSTTax = "0"
 
-            If PassengersB <> 0 Then
-                PassengersB = InStr(PassengersB + 1, strHTML, "<TH")
-                PassengersB = InStr(PassengersB + 1, strHTML, ">")
-                StringStart = InStr(PassengersB + 1, strHTML, "</TH")
-                GSTTax = ExtFunctions.Mid(strHTML, PassengersB + 1, StringStart - PassengersB - 1)
+            If PosStart <> 0 Then
+                PosStart = InStr(PosStart + 1, strHTML, "<TH")
+                PosStart = InStr(PosStart + 1, strHTML, ">")
+                PosEnd = InStr(PosStart + 1, strHTML, "</TH")
+                GSTTax = ExtFunctions.Mid(strHTML, PosStart + 1, PosEnd - PosStart - 1)
             End If
             oProgBar.Value += 5
 
-            PassengersB = InStr(StringStart, strHTML, "Canada Quebec Sales Tax")
+            PosStart = InStr(PosEnd, strHTML, "Canada Quebec Sales Tax")
             QSTTax = "0"
 
-            If PassengersB <> 0 Then
-                PassengersB = InStr(PassengersB + 1, strHTML, "<TH")
-                StringStart = InStr(PassengersB + 1, strHTML, "</TH")
-                QSTTax = ExtFunctions.Mid(strHTML, PassengersB + 24, StringStart - PassengersB - 24)
+            If PosStart <> 0 Then
+                PosStart = InStr(PosStart + 1, strHTML, "<TH")
+                PosEnd = InStr(PosStart + 1, strHTML, "</TH")
+                QSTTax = ExtFunctions.Mid(strHTML, PosStart + 24, PosEnd - PosStart - 24)
             End If
             oProgBar.Value += 5
 
-            PassengersB = InStr(StringStart, strHTML, "Number Of Passengers")
+            PosStart = InStr(PosEnd, strHTML, "Number Of Passengers")
 
-            If PassengersB <> 0 Then
-                PassengersB = InStr(PassengersB + 1, strHTML, "<TH")
-                StringStart = InStr(PassengersB + 1, strHTML, "</TH")
-                PaxNumber = ExtFunctions.Mid(strHTML, PassengersB + 17, StringStart - PassengersB - 17)
+            If PosStart <> 0 Then
+                PosStart = InStr(PosStart + 1, strHTML, "<TH")
+                PosEnd = InStr(PosStart + 1, strHTML, "</TH")
+                PaxNumber = ExtFunctions.Mid(strHTML, PosStart + 17, PosEnd - PosStart - 17)
             End If
             oProgBar.Value += 5
 
@@ -510,19 +510,19 @@ Partial Friend Class Addin
                 sCard = ExtFunctions.Mid(strHTML, InStr(strHTML, "xxxx-xxxx-xxxx"), 19)
             End If
 
-            PassengersB = InStr(strHTML, "dotsDiscount")
-            Dim cAmt As Double = 0
-            Dim strCR As String
-            Do While PassengersB <> 0
-                StringStart = InStr(PassengersB, strHTML, "</")
+            PosStart = InStr(strHTML, "dotsDiscount")
+            Dim Discount As Double = 0
+            Dim strDiscount As String
+            Do While PosStart <> 0
+                PosEnd = InStr(PosStart, strHTML, "</")
 
-                If StringStart = 0 Then Exit Do
+                If PosEnd = 0 Then Exit Do
 
-                strLen = StringStart - (PassengersB + 13)
-                strCR = ExtFunctions.Mid(strHTML, PassengersB + 13, strLen)
+                strLen = PosEnd - (PosStart + 13)
+                strDiscount = ExtFunctions.Mid(strHTML, PosStart + 13, strLen)
 
-                cAmt = cAmt + strCR
-                PassengersB = InStr(StringStart, strHTML, "dotsDiscount")
+                Discount = Discount + strDiscount
+                PosStart = InStr(PosEnd, strHTML, "dotsDiscount")
             Loop
 
             oProgBar.Value += 5
@@ -555,15 +555,11 @@ Partial Friend Class Addin
             End While
             cr.Close()
 
-            Dim dtrns As String = "0"
-            Dim strTotal As Double = Replace(Price, "$", "") - GSTTax - QSTTax
-            strTotal = CDbl(FirstAirfare) + CDbl(SecondAirfare)
-            Dim AirCanada As Double
-            strTotal -= Math.Abs(cAmt)
-            AirCanada = strTotal
+            Dim Fare As Double = CDbl(FirstAirfare) + CDbl(SecondAirfare)
+            Fare -= Math.Abs(Discount)
 
-            dtrns = (Replace(Price, "$", "") - GSTTax - QSTTax - strTotal).ToString
-            Dim iCom As Double = strTotal * (ComPct / 100)
+            Dim OtherTaxes As String = (Replace(Price, "$", "") - GSTTax - QSTTax - Fare).ToString
+            Dim iCom As Double = Fare * (ComPct / 100)
 
             ' crate the Details table
             If m_InvoiceID = Nothing Then m_InvoiceID = 1
@@ -572,11 +568,11 @@ Partial Friend Class Addin
                         "      GrossAmount, TravelDate, NumberOfPassengers, TransactionType, PostingMonth, SubmitTo, " &
                         "      ProductCode, ETicket, Exchange, ADM, PublishedFare, VendorNumber, VatCode, SellingFare, tax3, " &
                         "      tax4, VendorName, tax1, CommissionAmount, VatOnCommission, ReturnDate) " &
-                        "VALUES (" & m_InvoiceID & ", '" & Now.ToShortDateString & "', 'CAD', '" & Replace(FltNumT(0), "'", "''") & "', " &
+                        "VALUES (" & m_InvoiceID & ", '" & Now.ToShortDateString & "', 'CAD', '" & Replace(PaxName(0), "'", "''") & "', " &
                         "        '" & SqlLiteral(ConfirmNum) & "', " &
                         CDbl(Replace(Price, "$", "")) & ", " &
                         "'" & DepartureDate & "', " &
-                        "        " & TaxA & ", " &
+                        "        " & iPax & ", " &
                         "'1', " &
                         "0, " &
                         "1, " &
@@ -584,14 +580,14 @@ Partial Friend Class Addin
                         "0, " &
                         "0, " &
                         "0, " &
-                        AirCanada & ", " &
+                        Fare & ", " &
                         "        '" & VendorNumber & "', " &
                         "'XG', " &
-                        strTotal & ", " &
+                        Fare & ", " &
                         CDbl(GSTTax) & ", " &
                         CDbl(QSTTax) & ", " &
                         "        'Air Canada Web', " &
-                        dtrns & ", " &
+                        OtherTaxes & ", " &
                         iCom & "," & iCom * 0.06 & ", " &
                         "        '" & ReturnDate & "'); SELECT @@IDENTITY AS 'Identity'"
 
@@ -602,7 +598,7 @@ Partial Friend Class Addin
             Dim sTemp2 As String
 
             ' crate the Segments table
-            For i As Short = 0 To iPaxCount
+            For i As Short = 0 To iFlt
 
                 dStart = ExtFunctions.Mid(FltDate(i), 1, 15) + " " + ExtFunctions.Mid(FltDate(i), 17, 0)
                 dEnd = ExtFunctions.Mid(FltArrDate(i), 1, 15) + " " + ExtFunctions.Mid(FltArrDate(i), 17, 0)
