@@ -50,7 +50,7 @@ Public Class Addin
 
     End Sub
 
-    Private Sub Dispose2() Implements Travcom.Interface.IAddin.Dispose
+    Private Sub IAddin_Dispose() Implements Travcom.Interface.IAddin.Dispose
         Dispose()
     End Sub
 #End Region
@@ -195,7 +195,7 @@ Public Class Addin
         End While
 
 
-        If InStr(Browser.Document.Body.OuterHtml.ToString, "error") > 0 Then
+        If InStr(Browser.Document.Body.OuterHtml, "error") > 0 Then
             ' Raise an error message
             MsgBox("Wrong login Info or Confirmation number")
 
@@ -214,9 +214,7 @@ Public Class Addin
             ' Get the booking page first, then read its html
             GetBooking(CType(sender, Control).Parent) ' Get Booking first 
             Dim doc As HtmlDocument = CType(Control.FromHandle(m_BrowserHandle), WebBrowser).Document
-            HTML = doc.Body.ToString
-            HTML = doc.Body.OuterHtml.ToString
-            HTML = doc.Body.OuterHtml.ToString
+            HTML = doc.Body.OuterHtml
         Catch ex As System.Exception
             ' If fails to retrieve the html, then it captures the exception and send it out
             RaiseEvent ImportError(New Travcom.ErrorEventArgs(ex))
@@ -239,11 +237,11 @@ Public Class Addin
             MsgBox("You should click 'Get Booking' button")
             Return
         End If
-        Dim sAllBookingTexts2 As String = "0"
+        Dim sBookingXml As String = "0"
         PosStart = InStr(PosStart + 1, HTML, "<RESCARD>", CompareMethod.Binary)
         If PosStart <> 0 Then
             PosEnd = InStr(PosStart + 1, HTML, "</RESCARD>", CompareMethod.Binary)
-            sAllBookingTexts2 = Travcom.Common.ExtFunctions.Mid(HTML, PosStart, (PosEnd - PosStart + 10))
+            sBookingXml = Travcom.Common.ExtFunctions.Mid(HTML, PosStart, (PosEnd - PosStart + 10))
         End If
 
         Try
@@ -262,12 +260,12 @@ Public Class Addin
             Dim ReservationID As String = ""
             Dim dbinvoice As New Travcom.Common.Data(Me.m_Connection)
             Try
-                xmldoc.LoadXml(sAllBookingTexts2)
+                xmldoc.LoadXml(sBookingXml)
                 xmlreader = New XmlNodeReader(xmldoc)
                 xmlreader.MoveToContent()
                 xmlreader.Read()
                 While xmlreader.Read
-                    Name = xmlreader.Name.ToString
+                    Name = xmlreader.Name
                     nodeType = xmlreader.NodeType.ToString
                     If Name = "RESERVATION" And nodeType = "Element" Then
                         compteurAll += 1
@@ -324,7 +322,7 @@ Public Class Addin
                             " VALUES ('" & VendorNumber & "', '" & VendorAddress & "', '" & VendorPhone & "', '" & dic("VENDORNAME").ToString & "', '" & ReservationDate & "', '" & dic("CONFIRMATIONNUMBER").ToString & "', '" & dic("RECORDLOCATOR").ToString & "', " & _
                             "'" & dic("INVOICEREMARKS").ToString & "', " & PublishedFare & ", " & PublishedFare & ", " & PublishedFare & ", " & PublishedFare & ", " & (Val(dic("TOTALTAX")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & _
                             (Val(dic("TOTALCOMMISSION")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & (Val(dic("COMMGST")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & (Val(dic("CLIENTGST")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & FromDate & "', '" & ToDate & "', '" & dic("DURATION").ToString & "', '" & dic("NOOFPAX").ToString & "', " & _
-                            "'" & Status & "', '" & CType(eTripID, String) & "', '0', '1', '1', '0', " & _
+                            "'" & Status & "', '" & eTripID & "', '0', '1', '1', '0', " & _
                             "'CAD', 'XG'); SELECT @@IDENTITY AS 'Identity'"
                         ReservationID = dbinvoice.ExecuteScalar(sSQL).ToString
                         Dim TravelType As String = ""
@@ -337,7 +335,7 @@ Public Class Addin
                                 "      Smoking, Description, VendorCode, FromCityCode, FromCityName, ToCityCode, ToCityName, " & _
                                 "      Remarks, PrivateRemarks, ShipName, ShipDeck, Category, CabinNumber, DiningPreference) " & _
                                 " VALUES ('" & ReservationID & "', '" & VendorNumber & "', '" & VendorAddress & "', '" & VendorPhone & "', '" & dic("VENDORNAME").ToString & "', " & _
-                                "'" & TravelType & "', '" & FromDate & "', '" & ToDate & "', '" & dic("NOOFUNITS").ToString & "', '" & CType(eTripID, String) & "', '0', '0', " & _
+                                "'" & TravelType & "', '" & FromDate & "', '" & ToDate & "', '" & dic("NOOFUNITS").ToString & "', '" & eTripID & "', '0', '0', " & _
                                 "'', '', '', '', '', '', '', '', '', '', '', '', ''); SELECT @@IDENTITY AS 'Identity'"
 
                         dbinvoice.Execute(sSQL, CommandType.Text, Nothing)
@@ -354,7 +352,7 @@ Public Class Addin
                         If IsNumeric(eTripID) Then
                             sSQL = "SELECT eTripPassengerID FROM eTripPassengers " & _
                                     "WHERE PassengerName LIKE '" & dic("FIRSTNAME").ToString & " " & dic("LASTNAME").ToString & "'" & _
-                                    "   AND eTripID IN (" & CType(eTripID, String) & ")"
+                                    "   AND eTripID IN (" & eTripID & ")"
                             Dim rsPax As IDataReader = dbinvoice.CreateDataReader(sSQL, CommandType.Text, Nothing)
 
                             If rsPax.Read Then
@@ -363,7 +361,7 @@ Public Class Addin
                             Else
                                 rsPax.Close()
                                 sSQL = "INSERT INTO eTripPassengers (PassengerName, eTripID, PassengerType, ProfileID) VALUES " & _
-                                     "('" & dic("FIRSTNAME").ToString & " " & dic("LASTNAME").ToString & "', '" & CType(eTripID, String) & "'" & _
+                                     "('" & dic("FIRSTNAME").ToString & " " & dic("LASTNAME").ToString & "', '" & eTripID & "'" & _
                                      ", '" & dic("PASSENGERTYPE").ToString & "', '0');SELECT @@IDENTITY AS 'Identity';"
                                 eTripPassengerID = dbinvoice.ExecuteScalar(sSQL).ToString
 
@@ -404,9 +402,9 @@ Public Class Addin
                         Dim BaseFare As String = "0"
                         Dim Taxes As String = "0"
                         Dim Commission As String = "0"
-                        Dim vendorPhone2 As String = ""
+                        Dim ProviderPhone As String = ""
                         VendorAddress = dic("ADDRLINE1").ToString & " " & dic("ADDRLINE2").ToString & " " & dic("ADDRCITY").ToString & ", " & dic("ADDRSTATE").ToString & " " & dic("ADDRZIP").ToString & " " & dic("ADDRCOUNTRY").ToString
-                        vendorPhone2 = dic("ADDRPHONE").ToString
+                        ProviderPhone = dic("ADDRPHONE").ToString
 
                         If IsNumeric(dic("SPBASE")) Then
                             BaseFare = (CType(dic("SPBASE"), Double) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
@@ -424,9 +422,9 @@ Public Class Addin
                                     "      ToCityCode, ToCityName, Remarks, PrivateRemarks, ShipName, ShipDeck, Category, " & _
                                     "      CabinNumber, DiningPreference) " & _
                                     " VALUES ('" & ReservationID & "', " & _
-                                    "" & BaseFare & ", '" & VendorAddress & "', '" & vendorPhone2 & "', '" & dic("SERVICEPROVIDERNAME").ToString & "', '12', " & _
+                                    "" & BaseFare & ", '" & VendorAddress & "', '" & ProviderPhone & "', '" & dic("SERVICEPROVIDERNAME").ToString & "', '12', " & _
                                     "'" & FromDate & "', '" & ToDate & "', " & _
-                                    "" & Taxes & ", " & Commission & ", '" & dic("ADDRFAX").ToString & "', '" & CType(eTripID, String) & "', '0', '0', " & _
+                                    "" & Taxes & ", " & Commission & ", '" & dic("ADDRFAX").ToString & "', '" & eTripID & "', '0', '0', " & _
                                     "'', '', '', '', '', '', '', '', '', '', '', '', '')"
                             dbinvoice.Execute(sSQL, CommandType.Text, Nothing)
 
@@ -436,10 +434,10 @@ Public Class Addin
                                     "      VendorFax, FromCityCode, FromCityName, ToCityCode, ToCityName, eTripID, Ranking, " & _
                                     "      Smoking, Description, VendorCode, Remarks, PrivateRemarks, ShipName, ShipDeck, " & _
                                     "      Category, CabinNumber, DiningPreference) " & _
-                                    " VALUES ('" & ReservationID & "', '" & VendorNumber & "', '" & VendorAddress & "', '" & vendorPhone2 & "', '" & dic("SERVICEPROVIDERNAME").ToString & "', " & _
+                                    " VALUES ('" & ReservationID & "', '" & VendorNumber & "', '" & VendorAddress & "', '" & ProviderPhone & "', '" & dic("SERVICEPROVIDERNAME").ToString & "', " & _
                                     "'10', '" & FromDate & "', '" & ToDate & "', " & Taxes & ", " & _
                                     "" & Commission & ", '" & dic("ADDRFAX").ToString & "', '" & dic("DEPARTCITYCODE").ToString & "', '" & dic("DEPARTCITYNAME").ToString & "', " & _
-                                    "'" & dic("ARRIVECITYCODE").ToString & "', '" & dic("ARRIVECITYNAME").ToString & "', '" & CType(eTripID, String) & "', " & _
+                                    "'" & dic("ARRIVECITYCODE").ToString & "', '" & dic("ARRIVECITYNAME").ToString & "', '" & eTripID & "', " & _
                                     "'0', '0', '', '', '', '', '', '', '', '', '');SELECT @@IDENTITY AS 'Identity';"
                             Dim ReservationDetailID As String = dbinvoice.ExecuteScalar(sSQL).ToString
                             sSQL = "INSERT INTO ReservationSegments (ReservationID, ReservationDetailID, FlightNumber, " & _
@@ -457,16 +455,16 @@ Public Class Addin
                                 "      ToCityCode, ToCityName, Remarks, PrivateRemarks, ShipName, ShipDeck, Category, " & _
                                 "      CabinNumber, DiningPreference) " & _
                                 " VALUES ('" & ReservationID & "', " & _
-                                "" & BaseFare & ", '" & VendorAddress & "', '" & vendorPhone2 & "', '" & dic("SERVICEPROVIDERNAME").ToString & "', '14', " & _
+                                "" & BaseFare & ", '" & VendorAddress & "', '" & ProviderPhone & "', '" & dic("SERVICEPROVIDERNAME").ToString & "', '14', " & _
                                 "'" & FromDate & "', '" & ToDate & "', " & _
-                                "" & Taxes & ", " & Commission & ", '" & dic("ADDRFAX").ToString & "', '" & CType(eTripID, String) & "', '0', '0', " & _
+                                "" & Taxes & ", " & Commission & ", '" & dic("ADDRFAX").ToString & "', '" & eTripID & "', '0', '0', " & _
                                 "'', '', '', '', '', '', '', '', '', '', '', '', '')"
                             dbinvoice.Execute(sSQL, CommandType.Text, Nothing)
                         End If
                         dic.Clear()
                     ElseIf nodeType = "Element" Then
                         xmlreader.MoveToElement()
-                        Value = xmlreader.ReadString.ToString.Replace("'", "`")
+                        Value = xmlreader.ReadString.Replace("'", "`")
                         dic.Add(Name, Value)
                         xmlreader.MoveToElement()
                     End If
