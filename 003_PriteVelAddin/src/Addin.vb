@@ -173,7 +173,7 @@ Public Class Addin
 
     Private Sub Login(ByVal sender As Object, ByVal e As EventArgs)
         Dim pCtrl As Windows.Forms.Control
-        Dim ie As New Windows.Forms.WebBrowser
+        Dim ie As Windows.Forms.WebBrowser
         Dim url As String
         Dim userid As String
         Dim password As String
@@ -218,11 +218,11 @@ Public Class Addin
         Dim transactionStartDate As String
         Dim transactionEndDate As String
         Dim reservationStatus As String
-        Dim eTripReferenceID As String
-        Dim eTripReferenceDetailID As String
+        Dim reservationID As String
+        Dim travelType As String
         Dim reservationDetailID As String
         Dim currentLocation As String = ""
-        Dim recordLocator As String
+        Dim publishedFare As String
 
         If InStr(fDoc.Body.OuterHtml, "error") > 0 Then
             MsgBox("Wrong login Info or Confirmation number")
@@ -239,7 +239,7 @@ Public Class Addin
             Dim xmlDoc As New Xml.XmlDocument
             Dim reader As Xml.XmlNodeReader
             Dim nodeName As String
-            Dim reservationType As String
+            Dim nodeType As String
             Dim readValue As String
             Dim recData As IDataReader
             Dim resCounter As Integer = 0
@@ -268,15 +268,15 @@ Public Class Addin
                 pb.Show(False)
 
                 Do While reader.Read
-                    nodeName = reader.Name.ToString
-                    reservationType = reader.NodeType.ToString
+                    nodeName = reader.Name
+                    nodeType = reader.NodeType.ToString
 
                     'Import
-                    If nodeName = "RESERVATION" And reservationType = "Element" Then
+                    If nodeName = "RESERVATION" And nodeType = "Element" Then
                         ' *** HOTEL RESERVATION ***
                         resCounter += 1
 
-                    ElseIf nodeName = "PASSENGERLIST" And reservationType = "Element" Then
+                    ElseIf nodeName = "PASSENGERLIST" And nodeType = "Element" Then
                         '*** PASSENGERLIST ***
                         currentLocation = "Error with PASSENGERLIST section"
                         cmd = "SELECT ProfileNumber, (a.Address + ', '+ a.City + ', '+ " & _
@@ -296,7 +296,7 @@ Public Class Addin
                             Throw New Exception(currentLocation)
                         End If
 
-                        reservationDate = "" : recordLocator = "0" : transactionStartDate = ""
+                        reservationDate = "" : publishedFare = "0" : transactionStartDate = ""
                         transactionEndDate = "" : reservationStatus = "1"
                         If nodeData.Item("STATUS").ToString = "BOOKING CONFIRMED" Then
                             reservationStatus = "0"
@@ -307,7 +307,7 @@ Public Class Addin
                         transactionEndDate = "" & ExtFunctions.Mid(nodeData.Item("ENDDATE").ToString, 1, 2) & "/" & ExtFunctions.Mid(nodeData.Item("ENDDATE").ToString, 3, 2) & "/" & ExtFunctions.Mid(nodeData.Item("ENDDATE").ToString, 5, 0)
 
                         If IsNumeric(nodeData.Item("TOTALBASE")) Then
-                            recordLocator = (CDbl(nodeData.Item("TOTALBASE")) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
+                            publishedFare = (CDbl(nodeData.Item("TOTALBASE")) / 100).ToString(Globalization.CultureInfo.InvariantCulture)
                         End If
 
                         ' Insert Reservation
@@ -321,18 +321,18 @@ Public Class Addin
                             "      CurrencyCode, VatCode)  VALUES ('" & vdCode & "', '" & vdAddress & "', '" & vdPhone & "', " & _
                             "'" & nodeData.Item("VENDORNAME").ToString & "', '" & reservationDate & "', " & _
                             "'" & nodeData.Item("CONFIRMATIONNUMBER").ToString & "', '" & nodeData.Item("RECORDLOCATOR").ToString & "', '" & nodeData.Item("INVOICEREMARKS").ToString & "', " & _
-                            "" & recordLocator & ", " & recordLocator & ", " & recordLocator & ", " & recordLocator & "," & _
+                            "" & publishedFare & ", " & publishedFare & ", " & publishedFare & ", " & publishedFare & "," & _
                             " " & (Val(nodeData.Item("TOTALTAX")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & (Val(nodeData.Item("TOTALCOMMISSION")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & _
                             "" & (Val(nodeData.Item("COMMGST")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", " & (Val(nodeData.Item("CLIENTGST")) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ", '" & transactionStartDate & "', '" & transactionEndDate & "', " & _
                             "'" & nodeData.Item("DURATION").ToString & "', " & _
                             "'" & nodeData.Item("NOOFPAX").ToString & "', '" & reservationStatus & "', '" & Me.eTripID & "', " & _
                             "'0', '1', '1', '0', 'CAD', 'XG'); SELECT @@IDENTITY AS 'Identity'"
-                        eTripReferenceID = crd.ExecuteScalar(cmd).ToString
+                        reservationID = crd.ExecuteScalar(cmd).ToString
 
                         ' Insert ReservationDetail
-                        eTripReferenceDetailID = ""
+                        travelType = ""
                         If nodeData.Item("RESTYPE").ToString = "7" Then
-                            eTripReferenceDetailID = "14"
+                            travelType = "14"
                         End If
 
                         currentLocation = "Error with RESTYPE section"
@@ -341,19 +341,19 @@ Public Class Addin
                             "      VendorName, TravelType, FromDateTime, ToDateTime, NumberOfItems, eTripID, Ranking, " & _
                             "      Smoking, Description, VendorCode, FromCityCode, FromCityName, ToCityCode, ToCityName, " & _
                             "      Remarks, PrivateRemarks, ShipName, ShipDeck, Category, CabinNumber, DiningPreference) " & _
-                            " VALUES ('" & eTripReferenceID & "', '" & vdCode & "', '" & vdAddress & "', '" & vdPhone & "', " & _
-                            "'" & nodeData.Item("VENDORNAME").ToString & "', '" & eTripReferenceDetailID & "', '" & transactionStartDate & "', " & _
+                            " VALUES ('" & reservationID & "', '" & vdCode & "', '" & vdAddress & "', '" & vdPhone & "', " & _
+                            "'" & nodeData.Item("VENDORNAME").ToString & "', '" & travelType & "', '" & transactionStartDate & "', " & _
                             "'" & transactionEndDate & "', '" & nodeData.Item("NOOFUNITS").ToString & "', '" & Me.eTripID & "', '0', '0', " & _
                             "'', '', '', '', '', '', '', '', '', '', '', '', ''); SELECT @@IDENTITY AS 'Identity'"
                         crd.Execute(cmd, CommandType.Text, Nothing)
                         nodeData.Clear()
 
 
-                    ElseIf nodeName = "PASSENGER" And reservationType = "Element" Then
+                    ElseIf nodeName = "PASSENGER" And nodeType = "Element" Then
                         ' *** PASSANGER ***
                         pasCounter += 1
 
-                    ElseIf nodeName = "PASSENGER" And reservationType = "EndElement" Then
+                    ElseIf nodeName = "PASSENGER" And nodeType = "EndElement" Then
                         currentLocation = "Error with PASSENGER section"
                         bpid = ""
                         If IsNumeric(Me.eTripID) Then
@@ -377,19 +377,19 @@ Public Class Addin
 
                         cmd = "INSERT INTO ReservationPassengers (ReservationID, " & _
                         "BookingPassengerID) " & _
-                        "VALUES ('" & eTripReferenceID & "', '" & bpid & "');"
+                        "VALUES ('" & reservationID & "', '" & bpid & "');"
                         crd.Execute(cmd, CommandType.Text, Nothing)
 
                         nodeData.Clear()
 
-                    ElseIf nodeName = "SERVICEPROVIDERLIST" And reservationType = "Element" Then
+                    ElseIf nodeName = "SERVICEPROVIDERLIST" And nodeType = "Element" Then
                         'Do Nothing
 
-                    ElseIf nodeName = "SERVICEPROVIDER" And reservationType = "Element" Then
+                    ElseIf nodeName = "SERVICEPROVIDER" And nodeType = "Element" Then
                         '*** SERVICEPROVIDER ***
                         spCounter += 1
 
-                    ElseIf (nodeName = "SERVICEPROVIDER" And reservationType = "EndElement" And nodeData.Count > 0) Or nodeName = "SPPASSENGERLIST" And reservationType = "Element" Then
+                    ElseIf (nodeName = "SERVICEPROVIDER" And nodeType = "EndElement" And nodeData.Count > 0) Or nodeName = "SPPASSENGERLIST" And nodeType = "Element" Then
                         'find ReservationDetails
 
                         currentLocation = "Error with SERVICEPROVIDER section"
@@ -437,7 +437,7 @@ Public Class Addin
                             "      eTripID, Ranking, Smoking, Description, VendorCode, FromCityCode, FromCityName, " & _
                             "      ToCityCode, ToCityName, Remarks, PrivateRemarks, ShipName, ShipDeck, Category, " & _
                             "      CabinNumber, DiningPreference) " & _
-                            " VALUES ('" & eTripReferenceID & "', " & bf & ", '" & vdAddress & "', '" & phone & "', " & _
+                            " VALUES ('" & reservationID & "', " & bf & ", '" & vdAddress & "', '" & phone & "', " & _
                             "'" & nodeData.Item("SERVICEPROVIDERNAME").ToString & "', '12', '" & transactionStartDate & "', " & _
                             "'" & transactionEndDate & "', " & tx & ", " & cm & ", '" & nodeData.Item("ADDRFAX").ToString & "', " & _
                             "'" & Me.eTripID & "', '0', '0', '', '', '', '', '', '', '', '', '', '', '', '', '')"
@@ -450,7 +450,7 @@ Public Class Addin
                             "      VendorFax, FromCityCode, FromCityName, ToCityCode, ToCityName, eTripID, Ranking, " & _
                             "      Smoking, Description, VendorCode, Remarks, PrivateRemarks, ShipName, ShipDeck, " & _
                             "      Category, CabinNumber, DiningPreference) " & _
-                            " VALUES ('" & eTripReferenceID & "', '" & vdCode & "', '" & vdAddress & "', '" & phone & "', " & _
+                            " VALUES ('" & reservationID & "', '" & vdCode & "', '" & vdAddress & "', '" & phone & "', " & _
                             "'" & nodeData.Item("SERVICEPROVIDERNAME").ToString & "', '10', '" & transactionStartDate & "', " & _
                             "'" & transactionEndDate & "', " & tx & ", " & cm & ", '" & nodeData.Item("ADDRFAX").ToString & "', " & _
                             "'" & nodeData.Item("DEPARTCITYCODE").ToString & "', '" & nodeData.Item("DEPARTCITYNAME").ToString & "', '" & nodeData.Item("ARRIVECITYCODE").ToString & "', '" & nodeData.Item("ARRIVECITYNAME").ToString & "', " & _
@@ -458,7 +458,7 @@ Public Class Addin
                             reservationDetailID = crd.ExecuteScalar(cmd).ToString
                             cmd = "INSERT INTO ReservationSegments (ReservationID, ReservationDetailID, FlightNumber, " & _
                             "      DepartureCityCode, ArrivalCityCode, DepartureInfo, ArrivalInfo) " & _
-                            " VALUES ('" & eTripReferenceID & "', '" & reservationDetailID & "', '" & nodeData.Item("FLIGHTNO").ToString & "', " & _
+                            " VALUES ('" & reservationID & "', '" & reservationDetailID & "', '" & nodeData.Item("FLIGHTNO").ToString & "', " & _
                             "'" & nodeData.Item("DEPARTCITYCODE").ToString & "', '" & nodeData.Item("ARRIVECITYCODE").ToString & "', '" & transactionStartDate & "', " & _
                             "'" & transactionEndDate & "')"
 
@@ -469,7 +469,7 @@ Public Class Addin
                             "      eTripID, Ranking, Smoking, Description, VendorCode, FromCityCode, FromCityName, " & _
                             "      ToCityCode, ToCityName, Remarks, PrivateRemarks, ShipName, ShipDeck, Category, " & _
                             "      CabinNumber, DiningPreference) " & _
-                            " VALUES ('" & eTripReferenceID & "', " & bf & ", '" & vdAddress & "', '" & phone & "', " & _
+                            " VALUES ('" & reservationID & "', " & bf & ", '" & vdAddress & "', '" & phone & "', " & _
                             "'" & nodeData.Item("SERVICEPROVIDERNAME").ToString & "', '14', '" & transactionStartDate & "', " & _
                             "'" & transactionEndDate & "', " & tx & ", " & cm & ", '" & nodeData.Item("ADDRFAX").ToString & "', " & _
                             "'" & Me.eTripID & "', '0', '0', '', '', '', '', '', '', '', '', '', '', '', '', '')"
@@ -479,9 +479,9 @@ Public Class Addin
 
                         nodeData.Clear()
 
-                    ElseIf reservationType = "Element" Then
+                    ElseIf nodeType = "Element" Then
                         reader.MoveToElement()
-                        readValue = reader.ReadString.ToString.Replace("'", "`")
+                        readValue = reader.ReadString.Replace("'", "`")
                         nodeData.Add(nodeName, readValue)
                         reader.MoveToElement()
                     End If
