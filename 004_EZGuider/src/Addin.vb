@@ -265,7 +265,7 @@ Public Class Addin
         ' Import acts only on a page whose body contains "Booking Confirmation". On any other
         ' page it does nothing.
         If Doc.Body.OuterHtml.Contains("Booking Confirmation") Then
-            Dim Result As Object = Doc.InvokeScript("GetLiveConnectXML")
+            Doc.InvokeScript("GetLiveConnectXML")
         End If
     End Sub
 
@@ -311,9 +311,9 @@ Public Class Addin
         strURL.Query("VendorCode") = ""
         strURL.Query("paxCount") = Profile.Passengers.Count.ToString
 
-        For Each lpassen As PassengerInfo In Profile.Passengers
+        For Each passenger As PassengerInfo In Profile.Passengers
 
-            Dim sql As String = "SELECT * FROM PassengerDetails WHERE ProfileID=" & lpassen.ProfileID
+            Dim sql As String = "SELECT * FROM PassengerDetails WHERE ProfileID=" & passenger.ProfileID
             Dim userinfo As String = ""
             ipassCount += 1
             ' Each passenger gets its own reader. Only the first row is read, and the reader
@@ -325,21 +325,21 @@ Public Class Addin
             ' The passenger value is positional and pipe-delimited. Every field ends with "|"
             ' even when it is empty, so the site can find each later field by its position. It
             ' begins like "Smith/John|45|M|Mr.|...".
-            userinfo &= lpassen.LastName & "/" & lpassen.FirstName & "|"
+            userinfo &= passenger.LastName & "/" & passenger.FirstName & "|"
             If hasRows Then userinfo &= getAge(dr("BirthDate")) & "|" Else userinfo &= "|"
-            userinfo &= getGender(lpassen.ProfileID, lpassen.Prefix) & "|"
-            userinfo &= lpassen.Prefix & "|"
+            userinfo &= getGender(passenger.ProfileID, passenger.Prefix) & "|"
+            userinfo &= passenger.Prefix & "|"
             ' The profile's EMAIL entry is sent for every passenger, not each passenger's own.
             userinfo &= Profile.Phones("EMAIL").Number & "|" ' this is to keep the email consistent
             If hasRows Then userinfo &= dr("RelationShip").ToString & "|" Else userinfo &= "|"
-            userinfo &= ExtFunctions.ConvertBlank(lpassen.Passport.Number, "").ToString & "|"
+            userinfo &= ExtFunctions.ConvertBlank(passenger.Passport.Number, "").ToString & "|"
 
-            If ExtFunctions.IsBlank(lpassen.Passport.ExpireDate) Then
+            If ExtFunctions.IsBlank(passenger.Passport.ExpireDate) Then
                 userinfo &= "|"
             Else
                 ' Expiry is read as month/year. For example, "3/2027" becomes "03012027": the
                 ' month padded to two digits, then "01", then the year.
-                userinfo &= ExtFunctions.Zlead(lpassen.Passport.ExpireDate.Split("/"c)(0), 2) & "01" & lpassen.Passport.ExpireDate.Split("/"c)(1) & "|"
+                userinfo &= ExtFunctions.Zlead(passenger.Passport.ExpireDate.Split("/"c)(0), 2) & "01" & passenger.Passport.ExpireDate.Split("/"c)(1) & "|"
             End If
 
             userinfo &= Profile.Address.Country & "|"
@@ -361,15 +361,14 @@ Public Class Addin
             If hasRows Then userinfo &= ExtFunctions.Left(dr("HotelNotes").ToString, 30) & "|" Else userinfo &= "|"
             userinfo &= "0|"
             If hasRows Then userinfo &= getSmokingPref(dr("Smoking")) & "|" Else userinfo &= "|"
-            userinfo = userinfo & ""
             ' The keys run passenger1 to passengerN, matching paxCount, because ipassCount is
             ' incremented before it is used.
             strURL.Query("passenger" & ipassCount) = userinfo
 
             ' passengerFF is set for every index, and is empty when the passenger has no
             ' loyalty card. An expiry of "n/a" is sent as empty.
-            If Profile.LoyaltyCards.Contains(lpassen.ProfileID) Then
-                Dim card As LoyaltyCardInfo = Profile.LoyaltyCards(Profile.LoyaltyCards.IndexOf(lpassen.ProfileID))
+            If Profile.LoyaltyCards.Contains(passenger.ProfileID) Then
+                Dim card As LoyaltyCardInfo = Profile.LoyaltyCards(Profile.LoyaltyCards.IndexOf(passenger.ProfileID))
                 strURL.Query("passengerFF" & ipassCount) = card.Carrier & "|" & card.Description & "|" & card.Number & "|" & card.Expires.Replace("n/a", "") & "|" & card.CardHolder
             Else
                 strURL.Query("passengerFF" & ipassCount) = ""
@@ -458,7 +457,6 @@ Public Class Addin
     ''' </summary>
     Private Function getBirthdate(ByVal name As String) As String
         Dim input As String = ""
-        input = ""
         While input = ""
             input = InputBox("Please enter birthdate for:" & vbCrLf & name & vbCrLf & "(ex. 01/01/1970)", "Enter Birthdate")
             If IsDate(input) Then
@@ -492,7 +490,6 @@ Public Class Addin
 
     Private Function getSecurityCode() As String
         Dim input As String = ""
-        input = ""
         While input = ""
             input = InputBox("Please enter the credit card security code" & vbCrLf, "Enter Security Code")
             If IsNumeric(input) Then
