@@ -217,9 +217,9 @@ Partial Public Class Addin
                 ' BrowserDocument_Completed are removed from the old document. Without this,
                 ' repeated page loads would stack duplicates. On the first navigation there
                 ' may be no document, and that exception is ignored.
-                RemoveHandler CType(sender, System.Windows.Forms.WebBrowser).Document.Click, AddressOf Document_DebugClick
-                RemoveHandler CType(sender, System.Windows.Forms.WebBrowser).Document.MouseOver, AddressOf Document_MouseOver
-                RemoveHandler CType(sender, System.Windows.Forms.WebBrowser).Navigated, AddressOf Browser_Navigated
+                RemoveHandler .Document.Click, AddressOf Document_DebugClick
+                RemoveHandler .Document.MouseOver, AddressOf Document_MouseOver
+                RemoveHandler .Navigated, AddressOf Browser_Navigated
             End With
         Catch ex As Exception
         End Try
@@ -227,13 +227,13 @@ Partial Public Class Addin
     End Sub
 
     Public Sub Browser_Navigated(ByVal sender As System.Object, ByVal e As System.Windows.Forms.WebBrowserNavigatedEventArgs)
-        Dim webDoc As WebBrowser = CType(sender, WebBrowser)
+        Dim browser As WebBrowser = CType(sender, WebBrowser)
 
         ' If the document has no forms, then start a timer that checks again
         ' every half second. If the webpage is not from a POST form request this will give the
         ' javascript time to load an iframe with the relevant form. Once
         ' the form is found the filling will begin
-        If webDoc.Document.Forms.Count = 0 Then
+        If browser.Document.Forms.Count = 0 Then
             ' With no forms yet, polling starts every 500 ms. oTimer_Tick stops the poll and
             ' fills once a form or RESCARD text appears.
             StartTimer()
@@ -243,9 +243,9 @@ Partial Public Class Addin
     Public Sub BrowserDocument_Completed(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Implements Travcom.Interface.IAddin.BrowserDocument_Completed
         Try
             With CType(sender, System.Windows.Forms.WebBrowser)
-                AddHandler CType(sender, System.Windows.Forms.WebBrowser).Document.Click, AddressOf Document_DebugClick
-                AddHandler CType(sender, System.Windows.Forms.WebBrowser).Document.MouseOver, AddressOf Document_MouseOver
-                AddHandler CType(sender, System.Windows.Forms.WebBrowser).Navigated, AddressOf Browser_Navigated
+                AddHandler .Document.Click, AddressOf Document_DebugClick
+                AddHandler .Document.MouseOver, AddressOf Document_MouseOver
+                AddHandler .Navigated, AddressOf Browser_Navigated
             End With
         Catch ex As Exception
         End Try
@@ -585,7 +585,7 @@ Partial Public Class Addin
     Private Sub FillVerification(ByVal doc As HtmlDocument)
 
         Dim sqlClause As String = ""
-        Dim abyPax As Travcom.Common.Profile = New Travcom.Common.Profile
+        Dim paxInfo As Travcom.Common.Profile = New Travcom.Common.Profile
         Dim formName As String
         Dim paxForm As System.Windows.Forms.HtmlElement
         Dim adultCountName As String
@@ -608,8 +608,8 @@ Partial Public Class Addin
 
             If IsNothing(paxForm) Then Return
 
-            RaiseEvent ProfileRequest(abyPax, Nothing)
-            For Each Pax As PassengerInfo In abyPax.Passengers
+            RaiseEvent ProfileRequest(paxInfo, Nothing)
+            For Each Pax As PassengerInfo In paxInfo.Passengers
                 ' A blank age, meaning no birth date on file, counts the passenger as an
                 ' adult.
                 Dim paxAge As String = getAge(Pax.ProfileID)
@@ -722,7 +722,6 @@ Partial Public Class Addin
                 GetElementByName(paxForm, cityFieldName).SetAttribute("value", ExtFunctions.ProperCase(.Address.City))
                 setDropdownItem(GetElementByName(paxForm, stateFieldName), .Address.State.ToUpper(), "value")
                 GetElementByName(paxForm, postalCodeFieldName).SetAttribute("value", .Address.PostalCode)
-                ''REQ01-039
                 GetElementByName(paxForm, countryFieldName).SetAttribute("value", .Address.Country.ToUpper())
             End With
 
@@ -732,14 +731,14 @@ Partial Public Class Addin
             For Each Phone As PhoneInfo In paxInfo.Phones
                 Select Case Phone.Type
                     Case "OFFICE"
-                        GetElementByName(paxForm, workPhonePrefixFieldName & CStr(1)).SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.AreaCodeOnly))
-                        GetElementByName(paxForm, workPhonePrefixFieldName & CStr(2)).SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.NumberOnly))
+                        GetElementByName(paxForm, workPhonePrefixFieldName & "1").SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.AreaCodeOnly))
+                        GetElementByName(paxForm, workPhonePrefixFieldName & "2").SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.NumberOnly))
                     Case "HOME"
-                        GetElementByName(paxForm, homePhonePrefixFieldName & CStr(1)).SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.AreaCodeOnly))
-                        GetElementByName(paxForm, homePhonePrefixFieldName & CStr(2)).SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.NumberOnly))
+                        GetElementByName(paxForm, homePhonePrefixFieldName & "1").SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.AreaCodeOnly))
+                        GetElementByName(paxForm, homePhonePrefixFieldName & "2").SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.NumberOnly))
                     Case "MOBILE"
-                        GetElementByName(paxForm, cellPhonePrefixFieldName & CStr(1)).SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.AreaCodeOnly))
-                        GetElementByName(paxForm, cellPhonePrefixFieldName & CStr(2)).SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.NumberOnly))
+                        GetElementByName(paxForm, cellPhonePrefixFieldName & "1").SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.AreaCodeOnly))
+                        GetElementByName(paxForm, cellPhonePrefixFieldName & "2").SetAttribute("value", FormatPhoneNumber(Phone.Number, PhoneOutput.NumberOnly))
                     Case "EMAIL"
                         GetElementByName(paxForm, emailFieldName).SetAttribute("value", Phone.Number)
                 End Select
@@ -747,12 +746,12 @@ Partial Public Class Addin
 
             ' Only the first payment slot, suffix 1, is filled. The expiry month is matched on
             ' option text, while the other card dropdowns are matched on value.
-            setDropdownItem(GetElementByName(paxForm, paymentTypeFieldName & CStr(1)), "CC", "value")
-            GetElementByName(paxForm, cardHolderFieldName & CStr(1)).SetAttribute("value", paxInfo.CreditCard.CardHolder)
-            GetElementByName(paxForm, cardNumberFieldName & CStr(1)).SetAttribute("value", paxInfo.CreditCard.Number)
-            setDropdownItem(GetElementByName(paxForm, cardTypeFieldName & CStr(1)), paxInfo.CreditCard.Company, "value")
-            setDropdownItem(GetElementByName(paxForm, cardExpireMonthFieldName & CStr(1)), paxInfo.CreditCard.ExpireMonth, "")
-            setDropdownItem(GetElementByName(paxForm, cardExpireYearFieldName & CStr(1)), paxInfo.CreditCard.ExpireYear, "value")
+            setDropdownItem(GetElementByName(paxForm, paymentTypeFieldName & "1"), "CC", "value")
+            GetElementByName(paxForm, cardHolderFieldName & "1").SetAttribute("value", paxInfo.CreditCard.CardHolder)
+            GetElementByName(paxForm, cardNumberFieldName & "1").SetAttribute("value", paxInfo.CreditCard.Number)
+            setDropdownItem(GetElementByName(paxForm, cardTypeFieldName & "1"), paxInfo.CreditCard.Company, "value")
+            setDropdownItem(GetElementByName(paxForm, cardExpireMonthFieldName & "1"), paxInfo.CreditCard.ExpireMonth, "")
+            setDropdownItem(GetElementByName(paxForm, cardExpireYearFieldName & "1"), paxInfo.CreditCard.ExpireYear, "value")
 
         Catch ex As Exception
             MsgBox(ex.ToString)
