@@ -1,6 +1,6 @@
 Imports Xunit
 
-' TL3 and PV3: RESCARD bookings imported from the supplier's page into the host's database.
+' TorsaLix's and PriteVel's RESCARD bookings imported from the supplier's page into the host's database.
 <Collection("host")>
 Public Class BookingImportTests
     Public Sub New()

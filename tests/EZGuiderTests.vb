@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports Xunit
 
-' EZ2 to EZ4: EZGuider's login post, navigation guard and Fill Form, run from the host example.
+' EZGuider's login post, navigation guard and Fill Form, run from the host example.
 <Collection("host")>
 Public Class EZGuiderTests
     Private Const Site As String = "https://ezguider.example/"

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports Travcom.Interface
 Imports Xunit
 
-' AC2, TL2, PV2, PE2: the login panel the add-in builds on the host's panel, and the values it keeps per user.
+' The login panel the add-in builds on the host's panel, and the values it keeps per user.
 <Collection("host")>
 Public Class LoginTests
     Public Sub New()

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports Xunit
 
-' PE3 to PE7: Pelririo Vacations' pages, filled as they load in the host example.
+' Pelririo Vacations' pages, filled as they load in the host example.
 <Collection("host")>
 Public Class PelririoTests
     Private Const Site As String = "https://secured.softvoyage.com/cgi-bin/sab/"

@@ -1,6 +1,6 @@
 Imports Xunit
 
-' AC1, TL1, PV1, EZ1, PE1: the supplier lists the host shows.
+' The supplier lists the host shows.
 <Collection("host")>
 Public Class SupplierTests
     <Theory>

@@ -1,6 +1,6 @@
 -- The rows the add-ins read for the sample profile (stubs/Host/profile.xml) and the stand-in pages.
 
--- AirCanada's logon form and its four fields (AC3).
+-- AirCanada's logon form and its four fields.
 INSERT INTO Settings (Application, Name, Data) VALUES
     ('AirCanada.Addin.LoginForm', 'FormName', 'logonForm'),
     ('AirCanada.Addin.logonForm', 'IATAField', 'iataNumber'),
@@ -25,7 +25,7 @@ INSERT INTO Addresses (ProfileID, Address, City, State, PostalCode, Country) VAL
     (902, '20 King St', 'Montreal', 'QC', 'H3B 1A1', 'Canada'),
     (903, '30 Queen St', 'Ottawa', 'ON', 'K1P 5G3', 'Canada');
 
--- AirCanada's import: the host's invoice and the vendor profile "Air Canada Web" (AC6).
+-- AirCanada's import: the host's invoice and the vendor profile "Air Canada Web".
 INSERT INTO IfInvoices (InvoiceID, InvoiceNumber, Refresh) VALUES (1, 'INV1', '0');
 INSERT INTO Profiles (ProfileID, ProfileNumber, FirstName, ProfileType) VALUES (904, 'V904', 'Air Canada Web', 2);
 INSERT INTO VendorDetails (ProfileNumber, ProductCode, CommissionPct) VALUES ('V904', '1', '9');
